@@ -370,7 +370,7 @@ Public Class frontend
 
         task_settings.Excludes.Items.Clear()
         If RegistryBits.Reg_CheckSubkey("filters") Then
-            For Each filter In RegistryBits.Reg_GetSubkey("filters").GetSubKeyNames()
+            For Each filter As String In RegistryBits.Reg_GetSubkey("filters").GetSubKeyNames()
                 task_settings.Excludes.Items.Add(filter)
             Next
         End If
