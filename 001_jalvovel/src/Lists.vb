@@ -61,7 +61,7 @@ Public Class Lists
         Dim oldname As String = Me.Name
         Dim newname As String = ExcludeName.Text
 
-        ' On a rename the old filters key is dropped and every task whose "?"-separated "lists"
+        ' On a rename the old filters key is dropped and every task whose "¬"-separated "lists"
         ' value names the old list is rewritten to the new name; a new list ("new") or an
         ' unchanged name skips this.
         If Not (oldname = newname Or oldname = "new") Then
@@ -76,20 +76,20 @@ Public Class Lists
                             If Not lists = "FALSE" Then
                                 Dim new_list As String = Nothing
                                 Dim found_rec As Boolean = False
-                                For Each l As String In Split(lists, "?")
+                                For Each l As String In Split(lists, "¬")
                                     If l = oldname Then
-                                        ' Each entry is prefixed with "?", so "a?old?b" renamed to
-                                        ' "x" builds "?a?x?b", trimmed to "a?x?b" below.
-                                        new_list = new_list & "?" & newname
+                                        ' Each entry is prefixed with "¬", so "a¬old¬b" renamed to
+                                        ' "x" builds "¬a¬x¬b", trimmed to "a¬x¬b" below.
+                                        new_list = new_list & "¬" & newname
                                         found_rec = True
                                     Else
-                                        new_list = new_list & "?" & l
+                                        new_list = new_list & "¬" & l
                                     End If
                                 Next
                                 ' Tasks that never named the old list are left untouched in the
                                 ' registry.
                                 If found_rec Then
-                                    new_list = new_list.Substring(1) 'get rid of the leading spurious ?
+                                    new_list = new_list.Substring(1) 'get rid of the leading spurious ¬
                                     RegistryBits.Reg_WriteValue("agents\" & agent & "\tasks\" & task, "lists", new_list)
                                 End If
                             End If

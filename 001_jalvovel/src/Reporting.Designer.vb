@@ -59,6 +59,7 @@ Partial Class Reporting
         Me.save = New System.Windows.Forms.Button()
         Me.Button1 = New System.Windows.Forms.Button()
         Me.Button2 = New System.Windows.Forms.Button()
+        Me.clear = New System.Windows.Forms.Button()
         Me.Panel1 = New System.Windows.Forms.Panel()
         Me.Label5 = New System.Windows.Forms.Label()
         Me.Label4 = New System.Windows.Forms.Label()
@@ -418,6 +419,15 @@ Partial Class Reporting
         Me.Button1.Text = "Cancel"
         Me.Button1.UseVisualStyleBackColor = True
         '
+        'clear
+        '
+        Me.clear.Location = New System.Drawing.Point(12, 426)
+        Me.clear.Name = "clear"
+        Me.clear.Size = New System.Drawing.Size(75, 23)
+        Me.clear.TabIndex = 52
+        Me.clear.Text = "Clear"
+        Me.clear.UseVisualStyleBackColor = True
+        '
         'Button2
         '
         Me.Button2.BackColor = System.Drawing.SystemColors.Control
@@ -595,6 +605,7 @@ Partial Class Reporting
         Me.ClientSize = New System.Drawing.Size(399, 457)
         Me.Controls.Add(Me.Panel1)
         Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.clear)
         Me.Controls.Add(Me.save)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
@@ -644,6 +655,7 @@ Partial Class Reporting
     Friend WithEvents save As System.Windows.Forms.Button
     Friend WithEvents Button1 As System.Windows.Forms.Button
     Friend WithEvents Button2 As System.Windows.Forms.Button
+    Friend WithEvents clear As System.Windows.Forms.Button
     Friend WithEvents Panel1 As System.Windows.Forms.Panel
     Friend WithEvents Label8 As System.Windows.Forms.Label
     Friend WithEvents Label6 As System.Windows.Forms.Label

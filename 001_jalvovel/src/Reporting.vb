@@ -167,7 +167,7 @@ Public Class Reporting
         frontend.send("SendReportNow|" & emailaddress.Text & "|" & smtp_server.Text & "|" & smtp_port.Text & "|" & subject.Text & "|" & emailfrom.Text & "|")
     End Sub
 
-    Private Sub clear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub clear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles clear.Click
         If (MsgBox("Are you sure you want to clear the reportings settings", MsgBoxStyle.YesNo, "Confirm Removal") = MsgBoxResult.Yes) Then
             'if yes clear settings
             frontend.send("ClearReports|")

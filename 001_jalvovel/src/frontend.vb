@@ -1081,7 +1081,7 @@ Public Class frontend
                             If RegistryBits.Reg_CheckSubkey("schedules\" & schedule & "\tasks") Then
                                 For Each schedule_task As String In RegistryBits.Reg_GetSubkey("schedules\" & schedule & "\tasks").GetValueNames
                                     ' Schedule task values are named "agent::task".
-                                    If schedule_task.StartsWith(todelete) Then
+                                    If schedule_task.StartsWith(todelete & "::") Then
                                         RegistryBits.Reg_DelValue("schedules\" & schedule & "\tasks", schedule_task)
                                     End If
                                 Next

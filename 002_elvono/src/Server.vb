@@ -1396,9 +1396,9 @@ Public Class Server
          If mySslStream.IsAuthenticated Then
 
             mySslStream.EndAuthenticateAsClient(ar)
+            AuthenticateDone.Set()
 
             debuglog.Send("main", "Authentication successfull, ciper: " & mySslStream.CipherAlgorithm.ToString & "/" & mySslStream.CipherStrength & " hash: " & mySslStream.HashAlgorithm.ToString & "/" & mySslStream.HashStrength)
-            AuthenticateDone.Set()
          Else
             debuglog.Send("main", "Authentication failed")
          End If
@@ -2389,7 +2389,7 @@ Public Class Server
          storeLocal = "1"
          storeadress = "127.0.0.1"
          If agentname = "localhost" Then
-            storeport = RegistryBits.Reg_ReadValue("settings", "listenport")
+            storeport = RegistryBits.Reg_ReadValue("settings", "port")
             If storeport = "FALSE" Then
                storeport = "443"
             End If

@@ -1316,7 +1316,7 @@ Public Class TaskWorker
         ycommon.AdjustChunkValues(CLng(MyFileCache.bigfileStream.Length), StartChunksize, SubChunkLimit, SubChunkFactor, MainChunkSize, ChunkDepth)
         debuglog.Send("chunk", "Checking file with chunksize: " & MainChunkSize & "  depth: " & ChunkDepth)
 
-        Dim checkedEnd As Boolean = False
+        Dim checkedEnd As Boolean = (targetsize = 0)
 
         While stopPending = False And HashWorker.CancellationPending = False
             Try

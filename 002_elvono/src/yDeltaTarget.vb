@@ -1205,7 +1205,7 @@ Public Class yDeltaTarget
             Dim memorybuffer() As Byte = BigChunkBufferA
 
             'flags used to turn the client request for the next chunk into an end of read.
-            Dim ClientEndOfFile As Boolean = False
+            Dim ClientEndOfFile As Boolean = (MyFileCache.bigfileStream.Length = 0)
 
             Try
                 While Not closing And Not HashWorker.CancellationPending
@@ -1371,6 +1371,7 @@ Public Class yDeltaTarget
             'clear up if no changes 
             If Not MyFileCache.changes Then
                 debuglog.Send(MyAgentName & MyTaskname & " chunk", "filecache has no transfers so clearing it")
+                MyFileCache.bigfileStream.SetLength(MyFileCache.bigFileSize)
                 'free up the buffer in the filecache
                 MyFileCache.clear()
             End If

@@ -73,7 +73,7 @@ Public Class ycommon
     Public Shared Function ReadLog() As List(Of String)
         Dim loglist As New List(Of String)
         Try
-            Dim logreader As New IO.StreamReader(AppDomain.CurrentDomain.BaseDirectory & "log.log")
+            Dim logreader As New IO.StreamReader(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "log.log"))
             While logreader.EndOfStream = False
                 Dim line As String = logreader.ReadLine
                 If loglist.Contains(line) Then Continue While
@@ -335,10 +335,10 @@ Public Class ycommon
     ''' enabled.
     ''' </summary>
     Public Shared Function ScheduleNextRun(schedule As String) As Date
-        Dim currenthour As Integer = Now.Hour + 1
+        Dim currenthour As Integer = (Now.Hour + 1) Mod 24
         Dim startinghour As Integer = currenthour
         Dim hourstoadd As Integer = 1
-        Dim currentday As Integer = CInt(Now.DayOfWeek)
+        Dim currentday As Integer = (CInt(Now.DayOfWeek) + (Now.Hour + 1) \ 24) Mod 7
 
         ' find the next schedule
         Do While RegistryBits.Reg_ReadValue("schedules\" & schedule & "\times", "time" & currenthour) = "FALSE"
@@ -346,7 +346,7 @@ Public Class ycommon
             hourstoadd += 1
             If currenthour > 23 Then
                 currenthour = 0
-                currentday += 1
+                currentday = (currentday + 1) Mod 7
             End If
             ' Once the wrap brings the hour back to where the search began, every hour has been
             ' read as "FALSE".
