@@ -715,6 +715,13 @@ Public Class yDeltaTarget
                     End While
                 ElseIf isZero Then
                     debuglog.Send(MyAgentName & MyTaskname & " getlist", "Recieved zero request: " & myFilename)
+                    'the source file is now empty: empty the copy too and give it the source date
+                    Try
+                        Alphaleonis.Win32.Filesystem.File.Create(If(destinationDir_UNC, "", "\\?\") & myFilename).Close()
+                        If filedate > 0 Then Alphaleonis.Win32.Filesystem.File.SetLastWriteTimeUtc(If(destinationDir_UNC, "", "\\?\") & myFilename, DateTime.FromBinary(filedate))
+                    Catch ex As Exception
+                        debuglog.Send(MyAgentName & MyTaskname & " getlist", "Zero request failed: " & ex.Message & "|" & myFilename)
+                    End Try
                 Else
                     debuglog.Send(MyAgentName & MyTaskname & " getlist", "Recieved filename (" & myfileCache.count & "): " & myFilename & " size: " & myFilesize)
                     ReadFileStream(myFilename, myFilesize, localcount, myfileCache, filedate)
@@ -1374,6 +1381,8 @@ Public Class yDeltaTarget
                 MyFileCache.bigfileStream.SetLength(MyFileCache.bigFileSize)
                 'free up the buffer in the filecache
                 MyFileCache.clear()
+                'SetLength stamps the file with the current time, so give it the source date again
+                If MyFileCache.bigFileDateBinary > 0 Then Alphaleonis.Win32.Filesystem.File.SetLastWriteTimeUtc(If(destinationDir_UNC, "", "\\?\") & MyFileCache.bigFileName, DateTime.FromBinary(MyFileCache.bigFileDateBinary))
             End If
 
             'read in an extra the last hash and add to log

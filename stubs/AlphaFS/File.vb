@@ -2,6 +2,7 @@
 ' under Mono, AlphaFS's calls go to kernel32 and fail. Each member maps the Windows path it is
 ' given (see NativePath.vb) and does the work through System.IO.
 Imports IO = System.IO
+Imports System.Runtime.InteropServices
 
 Namespace Alphaleonis.Win32.Filesystem
 
@@ -51,9 +52,42 @@ Namespace Alphaleonis.Win32.Filesystem
             IO.File.Delete(native)
         End Sub
 
+        ''' <summary>
+        ''' Sets the time to the 100 ns tick, as NTFS keeps it: the callers compare ToBinary of the
+        ''' times read back (skip by date), and System.IO under Mono sets them to the microsecond
+        ''' only. Through utimensat where libc has it, else through System.IO.
+        ''' </summary>
         Public Shared Sub SetLastWriteTimeUtc(path As String, lastWriteTimeUtc As DateTime)
-            IO.File.SetLastWriteTimeUtc(NativePath.ToNative(path), lastWriteTimeUtc)
+            Dim native As String = NativePath.ToNative(path)
+            Dim utc As DateTime = If(lastWriteTimeUtc.Kind = DateTimeKind.Local, lastWriteTimeUtc.ToUniversalTime(), lastWriteTimeUtc)
+            Dim ticks As Long = utc.Ticks - UnixEpochTicks
+            Dim seconds As Long = ticks \ TimeSpan.TicksPerSecond
+            Dim rest As Long = ticks Mod TimeSpan.TicksPerSecond
+            If rest < 0 Then
+                rest += TimeSpan.TicksPerSecond
+                seconds -= 1
+            End If
+            Dim times() As Timespec = {New Timespec With {.Nanoseconds = UtimeOmit}, New Timespec With {.Seconds = seconds, .Nanoseconds = rest * 100}}
+            Try
+                If utimensat(AtFdCwd, native, times, 0) = 0 Then Return
+            Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            End Try
+            IO.File.SetLastWriteTimeUtc(native, lastWriteTimeUtc)
         End Sub
+
+        Private Const UnixEpochTicks As Long = 621355968000000000L
+        Private Const AtFdCwd As Integer = -100
+        Private Const UtimeOmit As Long = (1L << 30) - 2
+
+        <StructLayout(LayoutKind.Sequential)>
+        Private Structure Timespec
+            Public Seconds As Long
+            Public Nanoseconds As Long
+        End Structure
+
+        <DllImport("libc", SetLastError:=True)>
+        Private Shared Function utimensat(dirfd As Integer, pathname As String, times() As Timespec, flags As Integer) As Integer
+        End Function
 
         ''' <summary>What a file or folder is: symbolic links are reparse points.</summary>
         Public Shared Function GetFileSystemEntryInfo(path As String) As FileSystemEntryInfo

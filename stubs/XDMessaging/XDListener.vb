@@ -97,7 +97,7 @@ Namespace TheCodeKing.Net.Messaging
                     Try
                         RaiseEvent MessageReceived(Me, New XDMessageEventArgs(New DataGram(channel, text)))
                     Catch ex As Exception
-                        ' A handler's error must not stop the listener.
+                        Trace.WriteLine("XDMessaging handler error: " & ex.ToString)
                     End Try
                 Next
             End Sub

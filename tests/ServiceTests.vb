@@ -1,0 +1,63 @@
+Imports System.IO
+Imports elvono
+Imports elvono.RegistryBits
+Imports Xunit
+
+<Collection("service")>
+Public Class ServiceTests
+    Private ReadOnly host As ServiceFixture
+
+    Public Sub New(ByVal host As ServiceFixture)
+        Me.host = host
+    End Sub
+
+    Private Function Login(ByVal name As String) As TCPEventArgs
+        Return New AgentConnection("127.0.0.1", host.Port, name, "", Nothing, Nothing, host.Version).StartAgent()
+    End Function
+
+    <Fact>
+    Public Sub FrontendReadyShowsLocalhostOnline()
+        Assert.True(host.WaitForLog("accepting connections on " & host.Port))
+        host.Send("ready|")
+        Assert.NotNull(host.WaitFor(Function(m) m = "online|localhost|1|"))
+    End Sub
+
+    <Fact>
+    Public Sub LoginRefusesABadPasswordAndAnUnknownAgent()
+        Reg_WriteValue("agents\agent1\settings", "pass", "not the password")
+        Assert.Null(Login("agent1"))
+        Assert.Null(Login("ghost"))
+        Assert.True(host.WaitForLog("bad password for: agent1"))
+        Assert.True(host.WaitForLog("unkown agent: ghost"))
+        Reg_WriteValue("agents\agent1\settings", "pass", Reg_ReadValue("settings", "serverpass"))
+        Dim accepted As TCPEventArgs = Login("agent1")
+        Assert.Equal(1, accepted.getsize)
+        accepted.getStream.Close()
+        Reg_DelSubkey("agents\agent1")
+    End Sub
+
+    <Fact>
+    Public Sub FreeEditionRefusesAThirdAgent()
+        Dim closed As Boolean = False
+        AddHandler host.Server.CloseMe, Sub() closed = True
+        Reg_CreateKey("agents\extra1")
+        Reg_CreateKey("agents\extra2")
+        Login("localhost")
+        Assert.True(host.WaitForLog("agents exceeds license"))
+        Assert.True(closed)
+        Reg_DelSubkey("agents\extra1")
+        Reg_DelSubkey("agents\extra2")
+        host.Server.EndStore()
+        host.Server.StartStore()
+    End Sub
+
+    <Fact>
+    Public Sub AgentListsAFolderForBrowse()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(folder, "sub"))
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
+        host.Send("dir|localhost|" & folder & "||")
+        Assert.NotNull(host.WaitFor(Function(m) m = "dir|a.txt|.txt|"))
+        Assert.NotNull(host.WaitFor(Function(m) m = "dir|sub|folder|"))
+    End Sub
+End Class
