@@ -402,7 +402,7 @@ Public Class TaskWorker
         Dim driveletter = TaskRoot.Remove(1)
 
         Dim sourceMod As String = devices.Item(driveletter) & TaskRoot.Substring(2)
-        missingPath = sourceMod
+        missingPath = sourceMod.Remove(sourceMod.LastIndexOf("\") + 1) 'the folder, also for a source that is one file
         Dim failed As Boolean = False
         RecurseFolder(sourceMod, sourceMod, failed)
         e.Result = failed

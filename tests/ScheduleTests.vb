@@ -1,0 +1,33 @@
+Imports elvono
+Imports elvono.RegistryBits
+Imports Xunit
+
+<Collection("service")>
+Public Class ScheduleTests
+
+    <Fact>
+    Public Sub NextRunOfATaskComesFromItsSchedules()
+        Reg_DelSubkey("schedules")
+        Reg_WriteValue("agents\localhost\tasks\n1", "store", "localhost")
+        Assert.Equal("never", ycommon.WhenIsNextSchedule("localhost", "n1"))
+
+        ' the next whole hour, on the day it falls on, across midnight and the week's end too
+        Dim expected As Date = Now.AddHours(1)
+        Reg_WriteValue("schedules\s1\times", "time" & expected.Hour, "nothing")
+        Reg_WriteValue("schedules\s1\days", "day" & CInt(expected.DayOfWeek), "nothing")
+        For d As Integer = 0 To 6
+            If d <> CInt(expected.DayOfWeek) Then Reg_WriteValue("schedules\s1\days", "day" & d, "FALSE")
+        Next
+        Assert.Equal("Never", ycommon.WhenIsNextSchedule("localhost", "n1"))
+        Reg_WriteValue("schedules\s1\tasks", "localhost::n1", "nothing")
+        Dim nextrun As Date = ycommon.ScheduleNextRun("s1")
+        Assert.Equal(expected.Date, nextrun.Date)
+        Assert.Equal(expected.Hour, nextrun.Hour)
+        Assert.StartsWith(expected.DayOfWeek.ToString & " ", ycommon.WhenIsNextSchedule("localhost", "n1"))
+
+        Reg_WriteValue("agents\localhost\tasks\n1", "scheduled", "1")
+        Assert.Equal("On Connect", ycommon.WhenIsNextSchedule("localhost", "n1"))
+        Reg_DelSubkey("agents\localhost\tasks\n1")
+        Reg_DelSubkey("schedules")
+    End Sub
+End Class
