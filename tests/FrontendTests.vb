@@ -1,0 +1,47 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports elvono.RegistryBits
+Imports jalvovel
+Imports Xunit
+
+''' <summary>The frontend's dialogs as a user drives them: fields filled, then their handlers.</summary>
+<Collection("service")>
+Public Class FrontendTests
+
+    Private Shared Sub Handle(ByVal target As Object, ByVal handler As String, ByVal sender As Object, ByVal e As EventArgs)
+        target.GetType.GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {sender, e})
+    End Sub
+
+    <Fact>
+    Public Sub AddAgentStoresThePasswordHash()
+        Dim dialog As New Agent_settings
+        dialog.Tag = "new"
+        dialog.Text = "Add Agent"
+        dialog.agent_name.Text = "agent3"
+        dialog.password.Text = "secret"
+        Handle(dialog, "save_Click", dialog.save, EventArgs.Empty)
+        Dim hash As Byte() = New Security.Cryptography.MD5CryptoServiceProvider().ComputeHash(Text.Encoding.ASCII.GetBytes("secret"))
+        Assert.Equal(Convert.ToBase64String(hash), Reg_ReadValue("agents\agent3\settings", "pass"))
+        Assert.Equal("0", Reg_ReadValue("agents\agent3\settings", "remote"))
+        Reg_DelSubkey("agents\agent3")
+    End Sub
+
+    <Fact>
+    Public Sub ColumnClickSortsAscendingThenDescending()
+        Dim main As New frontend
+        main.CreateControl()
+        main.agent_listview.Handle.ToInt64()
+        For Each name As String In {"beta", "alpha", "gamma"}
+            main.agent_listview.Items.Add(name)
+        Next
+        Handle(main, "lists_ColumnClick", main.agent_listview, New ColumnClickEventArgs(0))
+        Assert.Equal({"alpha", "beta", "gamma"}, main.agent_listview.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
+        Handle(main, "lists_ColumnClick", main.agent_listview, New ColumnClickEventArgs(0))
+        Assert.Equal({"gamma", "beta", "alpha"}, main.agent_listview.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
+    End Sub
+
+    <Fact>
+    Public Sub AnInventedLicenceKeyIsRefused()
+        Assert.False(New About().ValidateKey("Acme" & "admin@acme.test" & "5", "ABCDE-FGHIJ-KLMNO-PQRST"))
+    End Sub
+End Class
