@@ -228,6 +228,8 @@ Public Class Reporting
                 End If
             Else
                 'setup default values
+                ' The form is reused, so boxes still hold what was there before a Clear.
+                emailaddress.Text = "" : emailfrom.Text = "" : smtp_server.Text = ""
                 subject.Text = "Jalvovel backup report"
                 ' Defaults apply only when no settings key exists at all; a saved but empty value
                 ' is shown as it is.

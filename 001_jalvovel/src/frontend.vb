@@ -582,9 +582,10 @@ Public Class frontend
 
 
     Private Sub AddAgent_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripButton1.Click
-        ' The check is "greater than", so adding is still allowed when the count equals the
-        ' licence. For example, with a licence of 2 and 2 agents the dialog opens.
-        If RegistryBits.Reg_GetSubkey("agents").GetSubKeyNames.Length > About.license_count.Value Then
+        ' The service allows as many agents as the licence, localhost included, so adding is
+        ' refused once the count reaches it (free edition: 2). The limit is resource_limit,
+        ' because About resets license_count to 1 for the free edition when it is shown.
+        If RegistryBits.Reg_GetSubkey("agents").GetSubKeyNames.Length >= Integer.Parse(About.resource_limit.Text) Then
             MsgBox("Agent count exceeds license, please remove agents or change license")
             Exit Sub
         End If

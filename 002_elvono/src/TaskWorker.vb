@@ -377,7 +377,7 @@ Public Class TaskWorker
     Private Sub InitialiseLocalList()
         If ExcludesString <> "" Then
             For Each StringLine In Split(ExcludesString, ":::")
-                If StringLine.Substring(1, 1) = ":" Then ' we got a drive ref
+                If Mid(StringLine, 2, 1) = ":" And devices.ContainsKey(Left(StringLine, 1)) Then ' we got a drive ref, of a drive this task copies
                     Dim Driveletter As String = StringLine.Remove(1)
                     Dim fullstring As String = devices(Driveletter) & StringLine.Substring(2)
                     PathExcludes.Add(LCase(fullstring))
@@ -402,7 +402,7 @@ Public Class TaskWorker
         Dim driveletter = TaskRoot.Remove(1)
 
         Dim sourceMod As String = devices.Item(driveletter) & TaskRoot.Substring(2)
-        missingPath = sourceMod.Remove(sourceMod.LastIndexOf("\") + 1) 'the folder, also for a source that is one file
+        missingPath = sourceMod.Substring(0, sourceMod.LastIndexOf("\") + 1) 'the folder, also for a source that is one file
         Dim failed As Boolean = False
         RecurseFolder(sourceMod, sourceMod, failed)
         e.Result = failed
