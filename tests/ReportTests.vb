@@ -53,6 +53,10 @@ Public Class ReportTests
         sink.Stop()
         Assert.Contains("Subject: nightly", mail.Result)
         Assert.Contains("admin@example.org", mail.Result)
-        Assert.Contains("localhost", mail.Result)
+        Dim parts As String() = mail.Result.Split({vbLf & vbLf}, 2, StringSplitOptions.None)
+        Dim body As String = parts(1)
+        If parts(0).Contains("base64") Then body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(body.Replace(vbLf, "")))
+        Assert.Contains("Task Results", body)
+        Assert.Contains("localhost", body)
     End Sub
 End Class

@@ -1810,8 +1810,9 @@ Public Class Server
          ElseIf Now.Minute Mod 2 Then
             If RegistryBits.Reg_CheckSubkey("agents") Then
                For Each agentname As String In RegistryBits.Reg_GetSubkey("agents").GetSubKeyNames
-                  If agents.ContainsKey(agentname) Then
-                     If agents(agentname).online Then
+                  'the local agent is on the sudo connection, never in agents, and always online
+                  If agents.ContainsKey(agentname) Or agentname = MyAgentName Then
+                     If agentname = MyAgentName OrElse agents(agentname).online Then
                         If RegistryBits.Reg_CheckSubkey("agents\" & agentname & "\tasks") Then
                            For Each taskname As String In RegistryBits.Reg_GetSubkey("agents\" & agentname & "\tasks").GetSubKeyNames
                               'check if the task is already running or if there is a progress value for the task
@@ -2046,6 +2047,7 @@ Public Class Server
             For Each agentname As String In RegistryBits.Reg_GetSubkey("agents").GetSubKeyNames
 
                Dim drivestring2 As String = Nothing
+               DriveColour = Nothing 'an agent with no drives must not take the previous agent's colour
 
                If RegistryBits.Reg_CheckSubkey("agents\" & agentname & "\drives") Then
 
@@ -2077,7 +2079,8 @@ Public Class Server
                End If
 
                driveString = driveString & "<tr><td" & DriveColour & "><font face=arial size=2>" & agentname & "</font></td>"
-               If agents.ContainsKey(agentname) Then
+               'localhost is on the sudo connection; an agent that went offline stays in agents
+               If agentname = MyAgentName OrElse (agents.ContainsKey(agentname) AndAlso agents(agentname).online) Then
                   driveString = driveString & "<td" & DriveColour & "><font face=arial size=2>Online</font></td>"
                Else
                   driveString = driveString & "<td" & DriveColour & "><font face=arial size=2>Offline</font></td>"
@@ -2229,6 +2232,8 @@ Public Class Server
             .Subject = strSubject
             .Body = messagebody
             .IsBodyHtml = True
+            'the report is one long line; Mono sends an ASCII body unwrapped (7bit), which SMTP refuses
+            .BodyEncoding = System.Text.Encoding.UTF8
          End With
 
          'set the data properties for mailing
@@ -2297,8 +2302,8 @@ Public Class Server
             If RegistryBits.Reg_CheckSubkey("agents\" & scan_agentname & "\tasks") Then
                For Each scan_taskname As String In RegistryBits.Reg_GetSubkey("agents\" & scan_agentname & "\tasks").GetSubKeyNames
                   Dim store_agent As String = RegistryBits.Reg_ReadValue("agents\" & scan_agentname & "\tasks\" & scan_taskname, "store")
-                  If store_agent = agentname Then
-                     'this task is hosted on the store that is just connecting to us
+                  If store_agent = agentname And scan_agentname <> agentname Then
+                     'this task is hosted on the store that is just connecting to us (its own tasks were checked above)
                      Dim inconsistent As String = RegistryBits.Reg_ReadValue("agents\" & scan_agentname & "\tasks\" & scan_taskname, "inconsistent")
                      Dim forced As String = RegistryBits.Reg_ReadValue("agents\" & scan_agentname & "\tasks\" & scan_taskname, "forced")
 

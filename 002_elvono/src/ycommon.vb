@@ -340,24 +340,22 @@ Public Class ycommon
         Dim hourstoadd As Integer = 1
         Dim currentday As Integer = (CInt(Now.DayOfWeek) + (Now.Hour + 1) \ 24) Mod 7
 
-        ' find the next schedule
-        Do While RegistryBits.Reg_ReadValue("schedules\" & schedule & "\times", "time" & currenthour) = "FALSE"
+        ' find the next schedule: the first hour ahead that is ticked on a ticked day
+        Do While RegistryBits.Reg_ReadValue("schedules\" & schedule & "\times", "time" & currenthour) = "FALSE" OrElse RegistryBits.Reg_ReadValue("schedules\" & schedule & "\days", "day" & currentday) = "FALSE"
             currenthour += 1
             hourstoadd += 1
             If currenthour > 23 Then
                 currenthour = 0
                 currentday = (currentday + 1) Mod 7
             End If
-            ' Once the wrap brings the hour back to where the search began, every hour has been
-            ' read as "FALSE".
-            If currenthour = startinghour Then
-                ' if we cycle back to the current hour we know that the schedule is never set
+            ' After a whole week every hour of every day has been read as "FALSE".
+            If hourstoadd > 168 Then
+                ' the schedule is never set
                 Return Date.MinValue
             End If
         Loop
 
-        ' at this stage currentday is either today or next day
-        ' next we have to look for the next day of the week that runs
+        ' at this stage currentday is a ticked day, so the loop below finds it at once
 
 
         Dim startingday As Integer = currentday
