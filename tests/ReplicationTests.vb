@@ -17,7 +17,7 @@ Public Class ReplicationTests
         Return folder.Replace("/", "\") & "\"
     End Function
 
-    Private Shared Sub SaveTask(ByVal task As String, ByVal source As String, ByVal destination As String)
+    Private Shared Sub SaveTask(ByVal task As String, ByVal source As String, ByVal destination As String, Optional ByVal options As Action(Of task_settings) = Nothing)
         Dim dialog As New task_settings
         dialog.Name = "localhost"
         dialog.Tag = "new"
@@ -26,6 +26,7 @@ Public Class ReplicationTests
         dialog.store_list.Items.Add("localhost")
         dialog.store_list.SelectedItem = "localhost"
         dialog.destination_box.Text = Windows(destination)
+        If options IsNot Nothing Then options(dialog)
         dialog.GetType.GetMethod("save_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(dialog, {dialog.save, EventArgs.Empty})
     End Sub
 
@@ -78,5 +79,54 @@ Public Class ReplicationTests
         Assert.Equal("added", File.ReadAllText(Path.Combine(destination, "c.txt")))
         Assert.False(File.Exists(Path.Combine(destination, "a.txt")))
         Assert.InRange(Long.Parse(Reg_ReadValue("agents\localhost\tasks\rep1", "networkused")), 1, big.Length \ 4)
+    End Sub
+
+    <Fact>
+    Public Sub TaskOptionsShapeTheCopy()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "jalvovel-opt-" & Guid.NewGuid.ToString("N"))
+        Dim source As String = Path.Combine(root, "src")
+        Directory.CreateDirectory(source)
+        File.WriteAllText(Path.Combine(source, "kept.txt"), "kept")
+        File.WriteAllText(Path.Combine(source, "skipped.log"), "excluded")
+        Reg_WriteValue("filters\nologs\patterns", "*.log", "nothing")
+        Reg_WriteValue("settings", "hashlimit", 1)
+        SaveTask("opt1", source, Path.Combine(root, "dst"), Sub(dialog)
+                                                                 dialog.Excludes.Items.Add("nologs", True)
+                                                                 dialog.preservePaths.Checked = True
+                                                                 dialog.createSub.Checked = True
+                                                                 dialog.Compression.Checked = False
+                                                             End Sub)
+        Assert.Equal("0", Reg_ReadValue("agents\localhost\tasks\opt1", "compression"))
+        Run("opt1")
+        Run("opt1")
+        Reg_DelValue("settings", "hashlimit")
+        ' sub folder "agent task", then the source's whole path under its drive letter
+        Dim taskfolder As String = Path.Combine(root, "dst", "localhost opt1")
+        Dim copied As String = Path.Combine(taskfolder, "C" & source)
+        Assert.Equal("kept", File.ReadAllText(Path.Combine(copied, "kept.txt")))
+        Assert.False(File.Exists(Path.Combine(copied, "skipped.log")))
+        Assert.Single(Directory.GetFiles(taskfolder, "*.hash"))
+    End Sub
+
+    <Fact>
+    Public Sub StoppedTaskEndsForcedAndInconsistent()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "jalvovel-stop-" & Guid.NewGuid.ToString("N"))
+        Dim source As String = Path.Combine(root, "src")
+        Directory.CreateDirectory(source)
+        Dim big(127 * 1024 * 1024) As Byte
+        Call New Random(3).NextBytes(big)
+        File.WriteAllBytes(Path.Combine(source, "large.bin"), big)
+        SaveTask("stop1", source, Path.Combine(root, "dst"))
+        Dim done As Integer = host.Received(Function(m) m = "cnr|localhost|stop1|").Count
+        host.Send("RunAgentTask|localhost|stop1|")
+        Assert.NotNull(host.WaitFor(Function(m) m.StartsWith("progress|stop1|"), 60))
+        host.Send("StopAgentTask|localhost|stop1|")
+        For i As Integer = 1 To 600
+            If host.Received(Function(m) m = "cnr|localhost|stop1|").Count > done Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal("TRUE", Reg_ReadValue("agents\localhost\tasks\stop1", "inconsistent"))
+        Assert.Equal("TRUE", Reg_ReadValue("agents\localhost\tasks\stop1", "forced"))
+        Assert.True(host.WaitForLog("stop1 on localhost: forced to stop"))
     End Sub
 End Class

@@ -30,4 +30,22 @@ Public Class ScheduleTests
         Reg_DelSubkey("agents\localhost\tasks\n1")
         Reg_DelSubkey("schedules")
     End Sub
+
+    <Fact>
+    Public Sub NextRunIsTheEarliestTickedHourOfTheNextTickedDay()
+        Reg_DelSubkey("schedules")
+        ' ticked: the hour after this one and the hour before it, only on the day after tomorrow
+        Dim later As Integer = (Now.Hour + 1) Mod 24
+        Dim earlier As Integer = (Now.Hour + 23) Mod 24
+        Dim day As Date = Now.AddDays(2)
+        Reg_WriteValue("schedules\s2\times", "time" & later, "nothing")
+        Reg_WriteValue("schedules\s2\times", "time" & earlier, "nothing")
+        For d As Integer = 0 To 6
+            Reg_WriteValue("schedules\s2\days", "day" & d, If(d = CInt(day.DayOfWeek), "nothing", "FALSE"))
+        Next
+        Dim nextrun As Date = ycommon.ScheduleNextRun("s2")
+        Assert.Equal(day.Date, nextrun.Date)
+        Assert.Equal(Math.Min(later, earlier), nextrun.Hour)
+        Reg_DelSubkey("schedules")
+    End Sub
 End Class

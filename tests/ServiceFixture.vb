@@ -28,6 +28,7 @@ Public Class ServiceFixture
 
     Public Sub New()
         Directory.CreateDirectory(Folder & "update")
+        File.WriteAllText(Folder & "update" & Path.DirectorySeparatorChar & "notes.txt", "upgrade")
         Run("openssl", "req -x509 -newkey rsa:2048 -nodes -subj /CN=jalvovel -days 30 -keyout key.pem -out cert.pem")
         Run("openssl", "pkcs12 -export -inkey key.pem -in cert.pem -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass:<default-cert-password> -out cert.pfx")
         Server.app_path = Folder

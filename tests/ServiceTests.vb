@@ -60,4 +60,23 @@ Public Class ServiceTests
         Assert.NotNull(host.WaitFor(Function(m) m = "dir|a.txt|.txt|"))
         Assert.NotNull(host.WaitFor(Function(m) m = "dir|sub|folder|"))
     End Sub
+
+    <Fact>
+    Public Sub AgentOfAnotherVersionGetsTheUpdateFiles()
+        Reg_WriteValue("agents\agent1\settings", "pass", Reg_ReadValue("settings", "serverpass"))
+        Dim received As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "update", "notes.txt")
+        If File.Exists(received) Then File.Delete(received)
+        Assert.Null(New AgentConnection("127.0.0.1", host.Port, "agent1", "", Nothing, Nothing, "0.0.0.1").StartAgent())
+        Assert.Equal("upgrade", File.ReadAllText(received))
+        Assert.True(host.WaitForLog("agent1 v0.0.0.1 upgrading to server v" & host.Version))
+        Reg_DelSubkey("agents\agent1")
+    End Sub
+
+    <Fact>
+    Public Sub TaskStreamWithAnOldGuidIsTurnedAway()
+        Reg_WriteValue("agents\localhost\tasks\g1", "taskid", Guid.NewGuid.ToString)
+        Dim answer As TCPEventArgs = New AgentConnection("127.0.0.1", host.Port, "localhost", "g1", "ydeltahash", Guid.NewGuid.ToString, host.Version).StartAgent()
+        Assert.Equal(2, answer.getsize)
+        Reg_DelSubkey("agents\localhost\tasks\g1")
+    End Sub
 End Class
