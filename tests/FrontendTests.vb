@@ -44,4 +44,21 @@ Public Class FrontendTests
     Public Sub AnInventedLicenceKeyIsRefused()
         Assert.False(New About().ValidateKey("Acme" & "admin@acme.test" & "5", "ABCDE-FGHIJ-KLMNO-PQRST"))
     End Sub
+
+    <Fact>
+    Public Sub RenamingAnExcludeListRenamesItInTheTasks()
+        Reg_WriteValue("filters\old\patterns", "*.tmp", "nothing")
+        Reg_WriteValue("agents\localhost\tasks\l1", "lists", "keep¬old")
+        Dim dialog As New Lists
+        dialog.Name = "old"
+        dialog.Tag = "old"
+        dialog.ExcludeName.Text = "renamed"
+        dialog.Exclude_List_box.Items.Add("*.tmp")
+        Handle(dialog, "ok_Click", dialog.ok, EventArgs.Empty)
+        Assert.Equal("keep¬renamed", Reg_ReadValue("agents\localhost\tasks\l1", "lists"))
+        Assert.False(Reg_CheckSubkey("filters\old"))
+        Assert.Equal("nothing", Reg_ReadValue("filters\renamed\patterns", "*.tmp"))
+        Reg_DelSubkey("agents\localhost\tasks\l1")
+        Reg_DelSubkey("filters\renamed")
+    End Sub
 End Class
