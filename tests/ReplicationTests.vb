@@ -31,9 +31,10 @@ Public Class ReplicationTests
     End Sub
 
     ''' <summary>Starts the task as the frontend does and waits for its result to be recorded.</summary>
-    Private Sub Run(ByVal task As String)
+    Private Sub Run(ByVal task As String, Optional ByVal whileRunning As Action = Nothing)
         Dim done As Integer = host.Received(Function(m) m = "cnr|localhost|" & task & "|").Count
         host.Send("RunAgentTask|localhost|" & task & "|")
+        If whileRunning IsNot Nothing Then whileRunning()
         For i As Integer = 1 To 600
             If host.Received(Function(m) m = "cnr|localhost|" & task & "|").Count > done Then Exit Sub
             Threading.Thread.Sleep(100)
@@ -117,14 +118,10 @@ Public Class ReplicationTests
         Call New Random(3).NextBytes(big)
         File.WriteAllBytes(Path.Combine(source, "large.bin"), big)
         SaveTask("stop1", source, Path.Combine(root, "dst"))
-        Dim done As Integer = host.Received(Function(m) m = "cnr|localhost|stop1|").Count
-        host.Send("RunAgentTask|localhost|stop1|")
-        Assert.NotNull(host.WaitFor(Function(m) m.StartsWith("progress|stop1|"), 60))
-        host.Send("StopAgentTask|localhost|stop1|")
-        For i As Integer = 1 To 600
-            If host.Received(Function(m) m = "cnr|localhost|stop1|").Count > done Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        Run("stop1", Sub()
+                         Assert.NotNull(host.WaitFor(Function(m) m.StartsWith("progress|stop1|"), 60))
+                         host.Send("StopAgentTask|localhost|stop1|")
+                     End Sub)
         Assert.Equal("TRUE", Reg_ReadValue("agents\localhost\tasks\stop1", "inconsistent"))
         Assert.Equal("TRUE", Reg_ReadValue("agents\localhost\tasks\stop1", "forced"))
         Assert.True(host.WaitForLog("stop1 on localhost: forced to stop"))
