@@ -98,14 +98,8 @@ Namespace TheCodeKing.Net.Messaging
                 Using fs As FileStream = OpenLock(dir)
                     Dim seq As Long = NextSequence(fs)
                     Dim name As String = seq.ToString("D19")
+                    RemoveDeadInboxes(dir)
                     For Each inbox As String In Directory.GetDirectories(dir, InboxPrefix & "*")
-                        If Not OwnerAlive(inbox) Then
-                            Try
-                                Directory.Delete(inbox, True)
-                            Catch ex As Exception
-                            End Try
-                            Continue For
-                        End If
                         Dim temp As String = Path.Combine(inbox, "~" & name & "-" & CurrentPid() & ".tmp")
                         Try
                             File.WriteAllBytes(temp, bytes)
