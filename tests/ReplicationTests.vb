@@ -80,6 +80,12 @@ Public Class ReplicationTests
         Assert.Equal("added", File.ReadAllText(Path.Combine(destination, "c.txt")))
         Assert.False(File.Exists(Path.Combine(destination, "a.txt")))
         Assert.InRange(Long.Parse(Reg_ReadValue("agents\localhost\tasks\rep1", "networkused")), 1, big.Length \ 4)
+
+        ' every chunk changed: the store takes the largest transfer set the sender builds
+        random.NextBytes(big)
+        File.WriteAllBytes(Path.Combine(source, "big.bin"), big)
+        Run("rep1")
+        Assert.Equal(big, File.ReadAllBytes(Path.Combine(destination, "big.bin")))
     End Sub
 
     <Fact>

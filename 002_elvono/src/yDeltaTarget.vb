@@ -374,12 +374,12 @@ Public Class yDeltaTarget
             BigChunkBufferA = NewBuffer
 
             'store network buffers
-            Dim zeroBuffer2((StartChunkSize * 1.1)) As Byte
-            SendTransferBuffer = zeroBuffer2 'this is used to recieve the transfer and is as big as the start chunk size
+            Dim zeroBuffer2(StartChunkSize + 1048576) As Byte
+            SendTransferBuffer = zeroBuffer2 'this is used to recieve the transfer and is as big as the sender's transfer buffer (start chunk size + 1 MB)
             zeroBuffer2 = Nothing
 
-            Dim zeroBuffer3((StartChunkSize * 1.1)) As Byte
-            SendZipBuffer = zeroBuffer3 'this is used to recieve the transfer and is as big as the start chunk size
+            Dim zeroBuffer3(StartChunkSize + 1048576) As Byte
+            SendZipBuffer = zeroBuffer3 'this is used to recieve the transfer and is as big as the sender's transfer buffer (start chunk size + 1 MB)
             zeroBuffer3 = Nothing
 
             'initialise buffertank
