@@ -30,9 +30,12 @@ Public Class ServiceTests
         Assert.True(host.WaitForLog("bad password for: agent1"))
         Assert.True(host.WaitForLog("unkown agent: ghost"))
         Reg_WriteValue("agents\agent1\settings", "pass", Reg_ReadValue("settings", "serverpass"))
-        Dim accepted As TCPEventArgs = Login("agent1")
-        Assert.Equal(1, accepted.getsize)
-        accepted.getStream.Close()
+        ' logins at the same moment are each answered
+        Dim logins As Threading.Tasks.Task(Of TCPEventArgs)() = Enumerable.Range(1, 2).Select(Function(i) Threading.Tasks.Task.Run(Function() Login("agent1"))).ToArray
+        For Each accepted In logins
+            Assert.Equal(1, accepted.Result.getsize)
+            accepted.Result.getStream.Close()
+        Next
         Reg_DelSubkey("agents\agent1")
     End Sub
 

@@ -370,13 +370,14 @@ Public Class Server
 
       Dim MyStream As New SslStream(MySocket.GetStream, True)
 
-      AuthenticateDone.Reset()
+      'each handshake waits on its own authentication, as several agents and task streams connect at once
+      Dim authentication As IAsyncResult = Nothing
       Try
-         MyStream.BeginAuthenticateAsServer(certFile, New AsyncCallback(AddressOf HandleAgentAuthenticate), MyStream)
+         authentication = MyStream.BeginAuthenticateAsServer(certFile, New AsyncCallback(AddressOf HandleAgentAuthenticate), MyStream)
       Catch ex As Exception
          debuglog.Send("main", "authenticate as server error from: " & remoteIPString & " > " & ex.Message)
       End Try
-      If AuthenticateDone.WaitOne(180000, False) Then
+      If authentication IsNot Nothing AndAlso authentication.AsyncWaitHandle.WaitOne(180000, False) AndAlso MyStream.IsAuthenticated Then
          Dim handshake As String = ""
          Try
 
