@@ -67,8 +67,14 @@ Public Class AgentModeTests
             Dim folder As String = Path.Combine(machine, "browse")
             Directory.CreateDirectory(Path.Combine(folder, "sub2"))
             File.WriteAllText(Path.Combine(folder, "b.log"), "b")
-            host.Send("dir|agent2|" & folder & "||")
-            Assert.NotNull(host.WaitFor(Function(m) m = "dir|b.log|.log|"))
+            ' "online" reaches the frontend just before the server starts reading the connection
+            Dim listed As String = Nothing
+            For attempt As Integer = 1 To 10
+                host.Send("dir|agent2|" & folder & "||")
+                listed = host.WaitFor(Function(m) m = "dir|b.log|.log|", 3)
+                If listed IsNot Nothing Then Exit For
+            Next
+            Assert.NotNull(listed)
             Assert.NotNull(host.WaitFor(Function(m) m = "dir|sub2|folder|"))
 
             Dim storeport As Integer = host.Port + 1
