@@ -1397,9 +1397,9 @@ Public Class Server
          If mySslStream.IsAuthenticated Then
 
             mySslStream.EndAuthenticateAsClient(ar)
-            AuthenticateDone.Set()
 
             debuglog.Send("main", "Authentication successfull, ciper: " & mySslStream.CipherAlgorithm.ToString & "/" & mySslStream.CipherStrength & " hash: " & mySslStream.HashAlgorithm.ToString & "/" & mySslStream.HashStrength)
+            AuthenticateDone.Set()
          Else
             debuglog.Send("main", "Authentication failed")
          End If

@@ -716,9 +716,11 @@ Public Class yDeltaTarget
                 ElseIf isZero Then
                     debuglog.Send(MyAgentName & MyTaskname & " getlist", "Recieved zero request: " & myFilename)
                     'the source file is now empty: empty the copy too and give it the source date
+                    Dim longnameprefix As String = Nothing
+                    If destinationDir_UNC = False Then longnameprefix = "\\?\"
                     Try
-                        Alphaleonis.Win32.Filesystem.File.Create(If(destinationDir_UNC, "", "\\?\") & myFilename).Close()
-                        If filedate > 0 Then Alphaleonis.Win32.Filesystem.File.SetLastWriteTimeUtc(If(destinationDir_UNC, "", "\\?\") & myFilename, DateTime.FromBinary(filedate))
+                        Alphaleonis.Win32.Filesystem.File.Create(longnameprefix & myFilename).Close()
+                        If filedate > 0 Then Alphaleonis.Win32.Filesystem.File.SetLastWriteTimeUtc(longnameprefix & myFilename, DateTime.FromBinary(filedate))
                     Catch ex As Exception
                         debuglog.Send(MyAgentName & MyTaskname & " getlist", "Zero request failed: " & ex.Message & "|" & myFilename)
                     End Try
@@ -1382,7 +1384,9 @@ Public Class yDeltaTarget
                 'free up the buffer in the filecache
                 MyFileCache.clear()
                 'SetLength stamps the file with the current time, so give it the source date again
-                If MyFileCache.bigFileDateBinary > 0 Then Alphaleonis.Win32.Filesystem.File.SetLastWriteTimeUtc(If(destinationDir_UNC, "", "\\?\") & MyFileCache.bigFileName, DateTime.FromBinary(MyFileCache.bigFileDateBinary))
+                Dim longnameprefix As String = Nothing
+                If destinationDir_UNC = False Then longnameprefix = "\\?\"
+                If MyFileCache.bigFileDateBinary > 0 Then Alphaleonis.Win32.Filesystem.File.SetLastWriteTimeUtc(longnameprefix & MyFileCache.bigFileName, DateTime.FromBinary(MyFileCache.bigFileDateBinary))
             End If
 
             'read in an extra the last hash and add to log

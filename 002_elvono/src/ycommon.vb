@@ -336,7 +336,6 @@ Public Class ycommon
     ''' </summary>
     Public Shared Function ScheduleNextRun(schedule As String) As Date
         Dim currenthour As Integer = (Now.Hour + 1) Mod 24
-        Dim startinghour As Integer = currenthour
         Dim hourstoadd As Integer = 1
         Dim currentday As Integer = (CInt(Now.DayOfWeek) + (Now.Hour + 1) \ 24) Mod 7
 
