@@ -52,7 +52,7 @@ Public Class ReplicationTests
         File.WriteAllText(Path.Combine(source, "a.txt"), "first file")
         File.WriteAllText(Path.Combine(source, "sub", "b.txt"), "second file")
         File.WriteAllBytes(Path.Combine(source, "empty.dat"), New Byte() {})
-        Dim big(2 * 1024 * 1024 - 1) As Byte
+        Dim big(2 * 1024 * 1024 + 31999) As Byte
         Dim random As New Random(7)
         random.NextBytes(big)
         File.WriteAllBytes(Path.Combine(source, "big.bin"), big)
@@ -80,6 +80,12 @@ Public Class ReplicationTests
         Assert.Equal("added", File.ReadAllText(Path.Combine(destination, "c.txt")))
         Assert.False(File.Exists(Path.Combine(destination, "a.txt")))
         Assert.InRange(Long.Parse(Reg_ReadValue("agents\localhost\tasks\rep1", "networkused")), 1, big.Length \ 4)
+
+        ' the last byte changed: the last chunk's 1000-byte sub chunks have 91 final pieces, not sfactor * ffactor = 96
+        big(big.Length - 1) = big(big.Length - 1) Xor CByte(255)
+        File.WriteAllBytes(Path.Combine(source, "big.bin"), big)
+        Run("rep1")
+        Assert.Equal(big, File.ReadAllBytes(Path.Combine(destination, "big.bin")))
 
         ' every chunk changed: the store takes the largest transfer set the sender builds
         random.NextBytes(big)

@@ -23,6 +23,12 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub FrontendLogLineReachesTheLog()
+        host.Send("log|Server|Successfully removed task gone1")
+        Assert.True(host.WaitForLog("successfully removed task gone1"))
+    End Sub
+
+    <Fact>
     Public Sub LoginRefusesABadPasswordAndAnUnknownAgent()
         Reg_WriteValue("agents\agent1\settings", "pass", "not the password")
         Assert.Null(Login("agent1"))

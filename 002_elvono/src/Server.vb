@@ -1559,6 +1559,8 @@ Public Class Server
                   Next
 
                End If
+            Case "log"
+               updatelog(mssgArray(2))
             Case Else
          End Select
       End If

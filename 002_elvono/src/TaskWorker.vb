@@ -1520,7 +1520,7 @@ Public Class TaskWorker
                     MyHashStream.WriteByte(1)
 
                     If finalChunk Then
-                        Dim Chunky2Bytes As Integer = subchunkfactor * Me.finalFactor * 16
+                        Dim Chunky2Bytes As Integer = Math.Ceiling(adjustedSubchunksize / Math.Ceiling(adjustedSubchunksize / (subchunkfactor * Me.finalFactor))) * 16
                         Dim SubBuffer(Chunky2Bytes - 1) As Byte
                         If MyHashStream.Read(SubBuffer, 0, Chunky2Bytes, True) < 0 Then
                             Throw New Exception("Network read length mismatch")
