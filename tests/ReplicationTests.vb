@@ -122,6 +122,24 @@ Public Class ReplicationTests
     End Sub
 
     <Fact>
+    Public Sub TaskFailsWhereTheStoreCannotCreateAFile()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "jalvovel-fail-" & Guid.NewGuid.ToString("N"))
+        Dim source As String = Path.Combine(root, "src")
+        Dim locked As String = Path.Combine(root, "dst", "sub")
+        Directory.CreateDirectory(Path.Combine(source, "sub"))
+        Directory.CreateDirectory(locked)
+        File.WriteAllText(Path.Combine(source, "sub", "new.txt"), "new")
+        SaveTask("fail1", source, Path.Combine(root, "dst"))
+        Process.Start("chattr", "+i """ & locked & """").WaitForExit()
+        Try
+            Run("fail1")
+            Assert.True(host.WaitForLog("fail1 on localhost: failed"))
+        Finally
+            Process.Start("chattr", "-i """ & locked & """").WaitForExit()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StoppedTaskEndsForcedAndInconsistent()
         Dim root As String = Path.Combine(Path.GetTempPath(), "jalvovel-stop-" & Guid.NewGuid.ToString("N"))
         Dim source As String = Path.Combine(root, "src")

@@ -24,6 +24,16 @@ Public Class ScheduleTests
         Assert.Equal(expected.Date, nextrun.Date)
         Assert.Equal(expected.Hour, nextrun.Hour)
         Assert.StartsWith(expected.DayOfWeek.ToString & " ", ycommon.WhenIsNextSchedule("localhost", "n1"))
+        ' a schedule with no ticked day leaves the next run as it is, read before or after the other
+        Reg_WriteValue("schedules\s9\times", "time" & expected.Hour, "nothing")
+        Reg_WriteValue("schedules\s9\tasks", "localhost::n1", "nothing")
+        For Each emptied As String In {"s9", "s1"}
+            For d As Integer = 0 To 6
+                Reg_WriteValue("schedules\s1\days", "day" & d, If(emptied = "s1" Or d <> CInt(expected.DayOfWeek), "FALSE", "nothing"))
+                Reg_WriteValue("schedules\s9\days", "day" & d, If(emptied = "s9" Or d <> CInt(expected.DayOfWeek), "FALSE", "nothing"))
+            Next
+            Assert.StartsWith(expected.DayOfWeek.ToString & " ", ycommon.WhenIsNextSchedule("localhost", "n1"))
+        Next
 
         Reg_WriteValue("agents\localhost\tasks\n1", "scheduled", "1")
         Assert.Equal("On Connect", ycommon.WhenIsNextSchedule("localhost", "n1"))

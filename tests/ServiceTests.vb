@@ -30,9 +30,14 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub LoginRefusesABadPasswordAndAnUnknownAgent()
-        Reg_WriteValue("agents\agent1\settings", "pass", "not the password")
-        Assert.Null(Login("agent1"))
+        ' the first login comes before any agent is added, and the server goes on listening
+        Reg_DelSubkey("agents")
         Assert.Null(Login("ghost"))
+        Reg_WriteValue("agents\localhost\settings", "pass", Reg_ReadValue("settings", "serverpass"))
+        Reg_WriteValue("agents\agent1\settings", "pass", "not the password")
+        Dim refused As Threading.Tasks.Task(Of TCPEventArgs) = Threading.Tasks.Task.Run(Function() Login("agent1"))
+        Assert.True(refused.Wait(60000))
+        Assert.Null(refused.Result)
         Assert.True(host.WaitForLog("bad password for: agent1"))
         Assert.True(host.WaitForLog("unkown agent: ghost"))
         Reg_WriteValue("agents\agent1\settings", "pass", Reg_ReadValue("settings", "serverpass"))

@@ -342,7 +342,7 @@ Public Class Server
          Catch ex As Exception
             debuglog.Send("main", "error restarting serverlistner1")
          End Try
-      ElseIf ImAStore Then
+      Else
          'start listening for the next agent connection
          Try
             listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf HandleAgent), listener)
@@ -2245,6 +2245,7 @@ Public Class Server
          email_client.Send(email_message)
       Catch ex As Exception
          debuglog.Send("main", "send mail error: " & ex.Message)
+         Return "Unable to send message to " & strTo & ": " & ex.Message
       End Try
 
       Return "Message sent to " & strTo & " successfully"

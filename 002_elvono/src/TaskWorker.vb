@@ -84,6 +84,7 @@ Public Class TaskWorker
 
         If retry = False Then
             InitialiseVSS()
+            If stopPending Then Exit Sub
             TidyShadows()
         End If
 
@@ -726,6 +727,8 @@ Public Class TaskWorker
                 End If
             Catch ex As Exception
                 debuglog.Send("remotelist", "Remotelist loop error: " & ex.Message)
+                e.Result = False
+                Exit Sub
             End Try
         End While
     End Sub
@@ -1057,6 +1060,8 @@ Public Class TaskWorker
                     fileStream.Close()
                 Catch ex As Exception
                     RaiseEvent updatelog(taskname & "on " & agentname & ": missing file error: " & soughtfile & "|" & ex.Message)
+                    fileStream.Close()
+                    EndListWorker.ReportProgress(2)
                     Exit Sub
                 End Try
 
@@ -1760,7 +1765,7 @@ Public Class TaskWorker
             oVSS = oVSSImpl.CreateVssBackupComponents
         Catch ex As Exception
             debuglog.Send("main", "initialize vss components error " & ex.Message)
-            EndTask("Shadow copy error")
+            StopTask("Shadow copy error")
         End Try
     End Sub
     Public gDictionary As New Dictionary(Of String, Guid)
@@ -1946,7 +1951,7 @@ Public Class TaskWorker
                 RaiseEvent updatelog(agentname & " connecting to store failed, will retry")
                 ConnectLister.Start()
             ElseIf MyCreds.getsize = 2 Then
-                EndTask("Guid Missmatch rejected at handshake")
+                StopTask("Guid Missmatch rejected at handshake")
             Else
                 MyListStream = MyCreds.getStream
                 MyListStream.MySource = "liststream"
@@ -1978,7 +1983,7 @@ Public Class TaskWorker
                 debuglog.Send("main", "hasher connection failed1, will retry")
                 ConnectHasher.Start()
             ElseIf MyCreds.getsize = 2 Then
-                EndTask("Guid Missmatch rejected at handshake")
+                StopTask("Guid Missmatch rejected at handshake")
             Else
                 MyHashStream = MyCreds.getStream
                 MyHashStream.MySource = "hashstream"
@@ -2007,7 +2012,7 @@ Public Class TaskWorker
                 debuglog.Send("main", "sender connection failed1, will retry")
                 ConnectSender.Start()
             ElseIf MyCreds.getsize = 2 Then
-                EndTask("Guid Missmatch rejected at handshake")
+                StopTask("Guid Missmatch rejected at handshake")
             Else
                 MySendStream = MyCreds.getStream
                 MySendStream.MySource = "sendstream"

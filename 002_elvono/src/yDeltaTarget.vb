@@ -905,6 +905,7 @@ Public Class yDeltaTarget
                         Alphaleonis.Win32.Filesystem.Directory.CreateDirectory(longnameprefix & myFolder)
                     Catch ex As Exception
                         RaiseEvent updatelog(MyTaskname & " on " & MyAgentName & ": Unable to create directory for missing files: " & myFolder)
+                        close("Missing file error")
                         Exit Sub
                     End Try
                 End If
@@ -916,6 +917,7 @@ Public Class yDeltaTarget
                         missingWorker.ReportProgress(0, thisfile)
                     Catch ex As Exception
                         RaiseEvent updatelog(MyTaskname & " on " & MyAgentName & ": Unable to create missing file: " & longnameprefix & missingfilename & " | " & ex.Message)
+                        close("Missing file error")
                         Exit Sub
                     End Try
                 End Using
@@ -1170,6 +1172,8 @@ Public Class yDeltaTarget
 
             Catch ex As Exception
                 debuglog.Send(MyAgentName & MyTaskname & " chunk", "chunk loop error " & ex.Message & "|" & If(ex.InnerException Is Nothing, "", ex.InnerException.Message))
+                HashWorker.ReportProgress(1, "Chunk loop error: " & ex.Message)
+                Exit Sub
             End Try
             '##chunkloop end
 
@@ -1271,6 +1275,7 @@ Public Class yDeltaTarget
 
                         Catch ex As Exception
                             debuglog.Send("chunk", "error reading file stream " & ex.Message)
+                            HashWorker.ReportProgress(1, "Read file error: " & ex.Message)
                             Exit Sub
                         End Try
 
@@ -1372,6 +1377,8 @@ Public Class yDeltaTarget
                 End While
             Catch ex As Exception
                 debuglog.Send(MyAgentName & MyTaskname & " chunk", "chunk loop error " & ex.Message & "|" & If(ex.InnerException Is Nothing, "", ex.InnerException.Message))
+                HashWorker.ReportProgress(1, "Chunk loop error: " & ex.Message)
+                Exit Sub
             End Try
             '##chunkloop end
 
@@ -1395,6 +1402,8 @@ Public Class yDeltaTarget
                 If MyHashStream.Read(md5Buffer, 0, 16, True) < 0 Then Throw New Exception("Network read length mismatch")
             Catch ex As Exception
                 debuglog.Send(MyAgentName & MyTaskname & " chunk", "Recieve final hash error " & ex.Message)
+                HashWorker.ReportProgress(1, "Recieve final hash error: " & ex.Message)
+                Exit Sub
             End Try
             'update the md5 log with the final hash
             UpdateMD5Log(md5Buffer, MyFileCache.bigFileName, True)
@@ -1426,7 +1435,7 @@ Public Class yDeltaTarget
 
             If respSub = 0 Then
                 debuglog.Send(MyAgentName & MyTaskname & " chunk", "Match")
-                remoteused += chunk.Length
+                remoteused += subchunksize
                 'compute the bandwidth freed up by skipping the  chunk(zeroth smallsize chunks)
                 chunkOffset = chunkOffset + subchunksize
             ElseIf respSub = 1 Then
@@ -1512,7 +1521,7 @@ Public Class yDeltaTarget
                     Exit While
                 Else
                     If SendQueue.ContainsKey(myfilecache.MyListID) Then
-                        Dim oldfilecache As FileCache = ListQueue.Item(myfilecache.MyListID)
+                        Dim oldfilecache As FileCache = SendQueue.Item(myfilecache.MyListID)
                         debuglog.Send(MyAgentName & MyTaskname & " chunk", "Failed to queue filecache id as it is aleady present" & myfilecache.MyListID & "|" & myfilecache.bigfile & "|" & oldfilecache.bigfile & "|" & myfilecache.index.Length & "|" & oldfilecache.index.Length & "|")
                         Exit While 'dont loop as everything's broken
                     Else
@@ -1752,6 +1761,8 @@ Public Class yDeltaTarget
                         debuglog.Send(MyAgentName & MyTaskname & " send", "Small to disk Commiting changes ok")
                     Catch ex As Exception
                         debuglog.Send(MyAgentName & MyTaskname & " send", "Small to disk Commiting changes error" & ex.Message)
+                        e.Result = "Write error: " & ex.Message
+                        Exit Sub
                     End Try
                 End If
 
@@ -1773,6 +1784,7 @@ Public Class yDeltaTarget
             End If
         Catch ex As Exception
             debuglog.Send(MyAgentName & MyTaskname & " send", "sendworker dowork error " & ex.Message)
+            e.Result = "Send error: " & ex.Message
         End Try
     End Sub
 
@@ -1923,7 +1935,12 @@ Public Class yDeltaTarget
                 ChunkStream.Seek(0, SeekOrigin.Begin)
                 Dim gZipper As New Compression.GZipStream(ChunkStream, Compression.CompressionMode.Decompress, True)
 
-                Dim UnZippedBytes As Integer = gZipper.Read(ZipBuffer, 0, size)
+                Dim UnZippedBytes As Integer = 0
+                Dim unzipped As Integer = -1
+                While UnZippedBytes < size And unzipped <> 0
+                    unzipped = gZipper.Read(ZipBuffer, UnZippedBytes, size - UnZippedBytes)
+                    UnZippedBytes += unzipped
+                End While
                 debuglog.Send(debugPrefix, "Done recieving " & totalread2 & " of compressed data, unzipped " & UnZippedBytes & "/" & size)
                 gZipper.Dispose()
 
@@ -1937,6 +1954,7 @@ Public Class yDeltaTarget
             End If
         Catch ex As Exception
             debuglog.Send(debugPrefix, "Error recieving data " & ex.Message)
+            Throw
         End Try
 
         Return Nothing

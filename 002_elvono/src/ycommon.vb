@@ -277,7 +277,7 @@ Public Class ycommon
                 Else
                     ' nextrun date has been set before
                     ' only change it if it is earlier than currently set next run date
-                    If nextrundate > nextrun Then
+                    If nextrundate > nextrun And nextrun > Date.MinValue Then
                         nextrundate = nextrun
                     End If
                 End If
