@@ -12,6 +12,14 @@ Public Class FrontendTests
         target.GetType.GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {sender, e})
     End Sub
 
+    ''' <summary>Answers each message box a handler shows, as the user would, until disposed.</summary>
+    Private Shared Function AnswerMessageBoxes() As Timer
+        Dim answer As New Timer With {.Interval = 100}
+        AddHandler answer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType.Name = "MessageBoxForm").ToList.ForEach(Sub(f) f.Close())
+        answer.Start()
+        Return answer
+    End Function
+
     <Fact>
     Public Sub AddAgentStoresThePasswordHash()
         Dim dialog As New Agent_settings
@@ -60,5 +68,36 @@ Public Class FrontendTests
         Assert.Equal("nothing", Reg_ReadValue("filters\renamed\patterns", "*.tmp"))
         Reg_DelSubkey("agents\localhost\tasks\l1")
         Reg_DelSubkey("filters\renamed")
+    End Sub
+
+    <Fact>
+    Public Sub ARenameWithNoTimeTickedKeepsTheSchedule()
+        Reg_WriteValue("schedules\nightly\days", "day1", "nothing")
+        Reg_WriteValue("schedules\nightly\times", "time2", "nothing")
+        Dim dialog As New schedule_settings
+        dialog.Name = "nightly"
+        dialog.Tag = "nightly"
+        dialog.Show()
+        dialog.schedulename_box.Text = "weekly"
+        dialog.time2.Checked = False
+        Using AnswerMessageBoxes()
+            Handle(dialog, "save_Click", dialog.save, EventArgs.Empty)
+        End Using
+        Assert.Equal("nothing", Reg_ReadValue("schedules\nightly\times", "time2"))
+        Assert.False(Reg_CheckSubkey("schedules\weekly"))
+        dialog.Close()
+        Reg_DelSubkey("schedules\nightly")
+    End Sub
+
+    <Fact>
+    Public Sub AScheduleWithNoTimesOpens()
+        Reg_WriteValue("schedules\half\days", "day1", "nothing")
+        Dim dialog As New schedule_settings
+        dialog.Name = "half"
+        dialog.Tag = "half"
+        dialog.Show()
+        Assert.True(dialog.day1.Checked)
+        dialog.Close()
+        Reg_DelSubkey("schedules\half")
     End Sub
 End Class

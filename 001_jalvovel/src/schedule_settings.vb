@@ -14,6 +14,18 @@ Public Class schedule_settings
 			times = False
 			days = False
 
+			' A day and a time must be ticked; this is checked before the old schedule is touched.
+			For i As Integer = 0 To 23
+				If DirectCast(frontend.FindControl(Me, GetType(CheckBox), "time" + i.ToString), CheckBox).Checked Then times = True
+			Next
+			For i As Integer = 0 To 6
+				If DirectCast(frontend.FindControl(Me, GetType(CheckBox), "day" + i.ToString), CheckBox).Checked Then days = True
+			Next
+			If times = False Or days = False Then
+				MsgBox("Please select at least one day and one time fields")
+				Exit Sub
+			End If
+
 			' Renaming moves the schedule. Its task links are read before the old key is deleted,
 			' then written again under the new name.
 			If oldname <> newname And oldname <> "new" Then
@@ -137,18 +149,22 @@ Public Class schedule_settings
 				Dim root As String = "schedules\" + name
 				If RegistryBits.Reg_CheckSubkey(root) Then
 					Dim overridetext As String = Nothing
-					For Each Time As String In RegistryBits.Reg_GetSubkey(root + "\times").GetValueNames
-						Dim objt As CheckBox = frontend.FindControl(Me, GetType(CheckBox), Time)
-						If Not objt Is Nothing Then
-							objt.Checked = True
-						End If
-					Next
-					For Each day As String In RegistryBits.Reg_GetSubkey(root + "\days").GetValueNames
-						Dim objd As CheckBox = frontend.FindControl(Me, GetType(CheckBox), day)
-						If Not objd Is Nothing Then
-							objd.Checked = True
-						End If
-					Next
+					If RegistryBits.Reg_CheckSubkey(root + "\times") Then
+						For Each Time As String In RegistryBits.Reg_GetSubkey(root + "\times").GetValueNames
+							Dim objt As CheckBox = frontend.FindControl(Me, GetType(CheckBox), Time)
+							If Not objt Is Nothing Then
+								objt.Checked = True
+							End If
+						Next
+					End If
+					If RegistryBits.Reg_CheckSubkey(root + "\days") Then
+						For Each day As String In RegistryBits.Reg_GetSubkey(root + "\days").GetValueNames
+							Dim objd As CheckBox = frontend.FindControl(Me, GetType(CheckBox), day)
+							If Not objd Is Nothing Then
+								objd.Checked = True
+							End If
+						Next
+					End If
 				End If
 			End If
 		End If
