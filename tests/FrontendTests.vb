@@ -71,6 +71,22 @@ Public Class FrontendTests
     End Sub
 
     <Fact>
+    Public Sub TickingAFolderAfterItsDriveWasUntickedTicksItsSubfolders()
+        Dim dialog As New browse
+        dialog.browse_tree.CheckBoxes = True
+        Dim drive As TreeNode = dialog.browse_tree.Nodes.Add("C:")
+        Dim folder As TreeNode = drive.Nodes.Add("data")
+        Dim subfolder As TreeNode = folder.Nodes.Add("old")
+        dialog.Show()
+        drive.Checked = True
+        drive.Checked = False
+        folder.Checked = True
+        Assert.True(folder.Checked)
+        Assert.True(subfolder.Checked)
+        dialog.Close()
+    End Sub
+
+    <Fact>
     Public Sub ARenameWithNoTimeTickedKeepsTheSchedule()
         Reg_WriteValue("schedules\nightly\days", "day1", "nothing")
         Reg_WriteValue("schedules\nightly\times", "time2", "nothing")

@@ -271,8 +271,10 @@ Public Class browse
         'Checks/unchecks every element of the checklist that is a child of Parent
         If ParentNode.Nodes.Count > 0 Then
             For Each childNode As TreeNode In ParentNode.Nodes
-                ' Children are recorded so later events do not treat them as newly changed.
-                CheckedList.Add(childNode.Tag & childNode.Text)
+                ' Children are recorded as checked or dropped as unchecked, once each, so later
+                ' events do not treat them as newly changed.
+                CheckedList.Remove(childNode.Tag & childNode.Text)
+                If checked Then CheckedList.Add(childNode.Tag & childNode.Text)
                 childNode.Checked = checked
                 SetChildChecks(childNode, checked)
             Next
