@@ -35,6 +35,22 @@ Public Class FrontendTests
     End Sub
 
     <Fact>
+    Public Sub ANewShareAfterAnEditedOneStartsWithNoDomain()
+        Reg_WriteValue("agents\agent9\network\filer", "domain", "CORP")
+        Global.jalvovel.My.MyProject.Forms.Agent_settings.agent_name.Text = "agent9"
+        Dim dialog As New NetworkSettings
+        dialog.Tag = "filer"
+        dialog.Show()
+        Assert.Equal("CORP", dialog.domain_textbox.Text)
+        dialog.Hide()
+        dialog.Tag = "new"
+        dialog.Show()
+        Assert.Equal("", dialog.domain_textbox.Text)
+        dialog.Close()
+        Reg_DelSubkey("agents\agent9")
+    End Sub
+
+    <Fact>
     Public Sub ColumnClickSortsAscendingThenDescending()
         Dim main As New frontend
         main.CreateControl()

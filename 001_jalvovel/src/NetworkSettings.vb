@@ -64,6 +64,7 @@ Public Class NetworkSettings
                 shareaddress.Text = ""
                 username_textbox.Text = ""
                 password_box.Text = ""
+                domain_textbox.Text = ""
             Else
                 Dim keyname As String
                 keyname = Me.Tag
