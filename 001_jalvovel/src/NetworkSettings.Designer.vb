@@ -126,7 +126,7 @@ Partial Class NetworkSettings
         Me.domain_textbox.Name = "domain_textbox"
         Me.domain_textbox.Size = New System.Drawing.Size(173, 20)
         Me.domain_textbox.TabIndex = 98
-        Me.domain_textbox.UseSystemPasswordChar = True
+        Me.domain_textbox.UseSystemPasswordChar = False
         '
         'Label6
         '

@@ -80,6 +80,7 @@ Public Class NetworkSettings
                         ShareList.Items.Add(sa.Substring(6))
                     End If
                 Next
+                key.Close()
                 username_textbox.Text = RegistryBits.Reg_ReadValue("agents\" + agentname + "\network\" + keyname, "username")
                 domain_textbox.Text = RegistryBits.Reg_ReadValue("agents\" + agentname + "\network\" + keyname, "domain")
 
