@@ -99,9 +99,9 @@ Public Class task_settings
         ' "FALSE" is what these checks treat as no stored value. A missing store or localhost has
         ' no remote copy to remove.
         If oldstore <> "FALSE" And oldstore <> "localhost" Then
-            If storeclient <> oldstore Then
-                'Message the old store to delete the task
-                frontend.send("remote|" & oldstore & "|del|" & agentname & "|" & newtaskname & "|")
+            If storeclient <> oldstore Or taskisRenamed Then
+                'Message the old store to delete the task, under the name it was stored with
+                frontend.send("remote|" & oldstore & "|del|" & agentname & "|" & oldtaskname & "|")
             End If
         End If
 
@@ -603,7 +603,7 @@ Public Class task_settings
                     destination_box.Tag = uncname
                 End If
 
-                agent_browse.Enabled = True
+                If AmIOnline(computername) Then agent_browse.Enabled = True Else agent_browse.Enabled = False
 
 
                 'Open for editing, add schedules that involve this task
