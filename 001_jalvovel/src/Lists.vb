@@ -30,8 +30,14 @@ Public Class Lists
             Dim sNew As String
             sNew = InputBox("Filter files / directories" & vbCrLf & vbCrLf & "e.g" & vbCrLf & "*.mp3 filters all mp3" & vbCrLf & "*\<filename> filters all files with that name." & vbCrLf & vbCrLf & "Please consult MSDN for more uses of 'Like' matches", "Edit filter rule", sContent)
             If sNew <> "" Then
-                If Exclude_List_box.Items.Contains(sContent) Then Exclude_List_box.Items.Remove(sContent)
-                Exclude_List_box.Items.Add(sNew)
+                If sNew <> sContent And Exclude_List_box.Items.Contains(sNew) Then
+                    MsgBox(sNew & " already present in exclude list")
+                ElseIf (sNew.Contains("+") Or sNew.Contains(":::")) Then
+                    MsgBox(sNew & " contains illegal character(s). No '+' or ':::' is allowed.")
+                Else
+                    If Exclude_List_box.Items.Contains(sContent) Then Exclude_List_box.Items.Remove(sContent)
+                    Exclude_List_box.Items.Add(sNew)
+                End If
             End If
         Else
             MsgBox("Please select item to edit")
