@@ -87,7 +87,7 @@ Public Class frontend
                 rv = False
             End Try
             If rv = False Then
-                SingleInstanceSemaphore = New Semaphore(0, 1, SEMAPHORE_NAME_COMPLETE)
+                SingleInstanceSemaphore = New Semaphore(0, MAX_SESSION_INSTANCES, SEMAPHORE_NAME_COMPLETE)
             End If
 
             If rv = True Then
