@@ -474,9 +474,9 @@ Public Class frontend
         Loop
         ' The result is now minus the days and hours walked back. With daycount 1 and hourcount 3
         ' at 10:15, it is 07:15 on the previous day.
-        Dim asq As System.TimeSpan = TimeSpan.FromDays(daycount)
-        asq += TimeSpan.FromHours(hourcount)
-        Dim lastreptime As Date = Now - asq
+        Dim elapsed As System.TimeSpan = TimeSpan.FromDays(daycount)
+        elapsed += TimeSpan.FromHours(hourcount)
+        Dim lastreptime As Date = Now - elapsed
         debuglog.Send("frontend", "Schedule " & schedule & " should have last run on " & lastreptime.ToString & " " & daycount & ":" & hourcount)
         Return lastreptime
 
