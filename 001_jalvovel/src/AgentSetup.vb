@@ -89,8 +89,7 @@ Public Class AgentSetup
                 ' characters.
                 If password_box.Text <> "ADUMMYPW" Then
                     Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
-                    Dim sEncoding As String = password_box.Text
-                    Dim byteSourceText() As Byte = System.Text.Encoding.ASCII.GetBytes(sEncoding)
+                    Dim byteSourceText() As Byte = System.Text.Encoding.ASCII.GetBytes(password_box.Text)
                     Dim byteHash() As Byte = md5.ComputeHash(byteSourceText)
                     Dim Result As String = Convert.ToBase64String(byteHash)
                     elvono.RegistryBits.Reg_WriteValue("settings", "serverpass", Result)
@@ -218,8 +217,7 @@ Public Class AgentSetup
                     ' If decryption fails, the stored text itself is tried as the password, and
                     ' the load below then reports the error.
                     Try
-                        Dim certpasss As String = elvono.TrippleDes.DecryptTripleDES(certpasso, "TrippleDes.EncryptTripleDES$")
-                        certpasso = certpasss
+                        certpasso = elvono.TrippleDes.DecryptTripleDES(certpasso, "TrippleDes.EncryptTripleDES$")
                     Catch ex As Exception
 
                     End Try

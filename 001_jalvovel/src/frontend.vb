@@ -736,11 +736,10 @@ Public Class frontend
                                 placeholder = existingnode.Text.Replace("...Fetching Directories...", "\")
                             End If
 
-                            Dim placeholder2 As String = stringparts(1)
                             Dim filenode As New TreeNode()
                             ' Field 2 serves as both the node name and the icon cache key.
                             filenode.Name = stringparts(2)
-                            filenode.Text = placeholder2
+                            filenode.Text = stringparts(1)
                             filenode.ImageKey = CacheShellIcon(stringparts(2))
                             filenode.SelectedImageKey = filenode.ImageKey
 
