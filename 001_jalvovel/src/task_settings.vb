@@ -303,7 +303,7 @@ Public Class task_settings
         browse.browse_tree.Enabled = False
         browse.Text = "Agent directory listing... Fetching Drives"
         browse.browse_tree.CheckBoxes = True
-        ' Agent listings allow several ticked folders. The destination listing at 803 and 808
+        ' Agent listings allow several ticked folders. The destination listing
         ' turns checkboxes off and uses the "store" tag.
         browse.Tag = "agent"
         getfiletree(Me.Name, "root", Nothing)
@@ -554,8 +554,7 @@ Public Class task_settings
                 Next
 
                 ' Selecting the store fires store_list_SelectedIndexChanged, which resets
-                ' destination_box to "Empty". That is why the saved path is set only afterwards,
-                ' at 1060.
+                ' destination_box to "Empty". That is why the saved path is set only afterwards.
                 store_list.SelectedItem = storemachine
 
                 If AmIOnline(storemachine) Then ClientBrowse_dest.Enabled = True Else ClientBrowse_dest.Enabled = False
