@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Security.AccessControl
-Imports Alphaleonis.Vss
+Imports Alphaleonis.Win32.Vss
 Imports System.Threading
 Imports System.Timers
 

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 Imports System.Net.Mail
-Imports AlphaFS
+Imports Alphaleonis.Win32
 Imports System.ComponentModel
 Imports System.Threading
 Imports Microsoft.Win32
