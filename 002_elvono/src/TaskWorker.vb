@@ -1318,7 +1318,7 @@ Public Class TaskWorker
         Dim MainChunkSize As Integer = 0
         Dim ChunkDepth As Integer = 0
 
-        ycommon.AdjustChunkValues(CLng(MyFileCache.bigfileStream.Length), StartChunksize, SubChunkLimit, SubChunkFactor, MainChunkSize, ChunkDepth)
+        ycommon.AdjustChunkValues(MyFileCache.bigfileStream.Length, StartChunksize, SubChunkLimit, SubChunkFactor, MainChunkSize, ChunkDepth)
         debuglog.Send("chunk", "Checking file with chunksize: " & MainChunkSize & "  depth: " & ChunkDepth)
 
         Dim checkedEnd As Boolean = (targetsize = 0)
