@@ -1870,7 +1870,7 @@ Public Class yDeltaTarget
 
     Private Function RecievedCompressedChunk(size As Integer, MyStream As NetworkWrapper, debugPrefix As String, ByRef TransferBuffer As Byte(), ByRef ZipBuffer As Byte()) As Boolean
         Dim CompressedLength As Integer = 0
-        Dim ChunkStream As Global.System.IO.MemoryStream = New MemoryStream(TransferBuffer, True)
+        Dim ChunkStream As MemoryStream = New MemoryStream(TransferBuffer, True)
 
         Try
             While Not MyStream.dead And Not closing
