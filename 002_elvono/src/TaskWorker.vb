@@ -700,24 +700,24 @@ Public Class TaskWorker
                     Dim filesize As Long = 0
                     Dim thisFileDate As Long = 0
 
-                    If ycommon.FileExists(myDetails.MyFilename, filesize, thisFileDate) Then
+                    If ycommon.FileExists(myDetails.MyFilename, thisFileDate, filesize) Then
                         debuglog.Send("remotelist", "exists")
-                        If thisFileDate = -1 Then
+                        If filesize = -1 Then
                             debuglog.Send("remotelist", "serious error occoured accessing file " & myDetails.MyFilename)
                             Throw New Exception("file access issue ending task")
                         End If
 
                         Dim exists As Boolean = False
                         If skip = True Then
-                            If filesize = fileDate Then
+                            If thisFileDate = fileDate Then
                                 exists = True
                             End If
                         End If
                         If exists = True Then
                             debuglog.Send("remotelist", "skip as date and time match: " & myDetails.MyFilename)
-                            RemoteListWorker.ReportProgress(2, thisFileDate)
+                            RemoteListWorker.ReportProgress(2, filesize)
                         Else
-                            MyFileCache = QueueFile(myDetails.MyFilename, filename, incomingInt, MyFileCache, thisFileDate, filesize)
+                            MyFileCache = QueueFile(myDetails.MyFilename, filename, incomingInt, MyFileCache, filesize, thisFileDate)
                         End If
                     Else
 
@@ -944,8 +944,8 @@ Public Class TaskWorker
 
             'if not add it to the remote list.
         ElseIf e.ProgressPercentage = 2 Then
-            Dim FileDate As Long = CLng(e.UserState)
-            bytesChecked += FileDate
+            Dim filesize As Long = CLng(e.UserState)
+            bytesChecked += filesize
             filesDone += 1
         ElseIf e.ProgressPercentage = 3 Then
             StopTask("File access problem")
