@@ -8,7 +8,7 @@ Public Class yDeltaTarget
     Implements IDisposable
 
     'declarations
-    Private id As Boolean = False                                                   'is disposing
+    Private disposed As Boolean = False                                             'is disposing
 
     'reference to main app folder
     Private app_path As String = AppDomain.CurrentDomain.BaseDirectory()
@@ -274,8 +274,8 @@ Public Class yDeltaTarget
 
     Sub Dispose() Implements IDisposable.Dispose
         'clean up code goes here.
-        If id Then Return 'here for re-entry protection
-        id = True
+        If disposed Then Return 'here for re-entry protection
+        disposed = True
 
         GC.SuppressFinalize(Me) 'disposal finished
         debuglog.Send(MyAgentName & MyTaskname & " main", "Object " & GetHashCode() & " disposed.")
@@ -1874,13 +1874,13 @@ Public Class yDeltaTarget
 
         Try
             While Not MyStream.dead And Not closing
-                Dim eightbytebuffer(3) As Byte
+                Dim fourbytebuffer(3) As Byte
 
-                If MyStream.Read(eightbytebuffer, 0, 4, True) < 0 Then
+                If MyStream.Read(fourbytebuffer, 0, 4, True) < 0 Then
                     Throw New Exception("Network read length mismatch")
                 End If
 
-                CompressedLength = BitConverter.ToInt32(eightbytebuffer, 0)
+                CompressedLength = BitConverter.ToInt32(fourbytebuffer, 0)
 
                 If CompressedLength = -1 Then 'recieve every last detail
                     debuglog.Send(debugPrefix, "Expecting uncompressed file size: " & size)
