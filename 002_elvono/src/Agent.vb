@@ -245,9 +245,9 @@ Public Class Agent
                 If Reg_CheckSubkey("ips") Then
                     Reg_DelSubkey("ips")
                 End If
-                Dim mycs As String = msgParts(1)
-                If mycs.Length > 0 Then
-                    Dim allIps() As String = Split(mycs, "?")
+                Dim ipList As String = msgParts(1)
+                If ipList.Length > 0 Then
+                    Dim allIps() As String = Split(ipList, "?")
                     For Each ip As String In allIps
                         Reg_WriteValue("ips", ip, "nothing")
                     Next
@@ -293,16 +293,16 @@ Public Class Agent
                     SendMessage("dir|eof:|")
                 ElseIf Directory.Exists(path) Then
                     Try
-                        Dim uiPasses = New DirectoryInfo(path)
+                        Dim folderInfo = New DirectoryInfo(path)
                         SendMessage("dir|sof:|")
-                        Dim directoriesal = uiPasses.GetDirectories()
+                        Dim directoriesal = folderInfo.GetDirectories()
                         If directoriesal.Length > 0 Then
                             For Each di As System.IO.DirectoryInfo In directoriesal
                                 SendMessage("dir|" & di.Name & "|folder|")
                             Next
                         End If
 
-                        Dim fileal = uiPasses.GetFiles()
+                        Dim fileal = folderInfo.GetFiles()
                         If fileal.Length > 0 Then
                             For Each fi As System.IO.FileInfo In fileal
                                 Dim ext = fi.Extension
@@ -319,16 +319,16 @@ Public Class Agent
             Case "taskrunning"
                 ' server enquiring as to whether the task worker is already present on the system
                 Dim task As String = msgParts(1)
-                Dim scanp As String = msgParts(2)
+                Dim runtype As String = msgParts(2)
                 'build a response message
                 If TaskWorkers.ContainsKey(task) Then
                     'already running
                     updatelog(task & " on " & MyName & ": already running on this agent")
                     'reply to confirm that the server has started it (the server does not start on running taskworkers from sync rules instructed by the parent agent)
-                    SendMessage("taskrunning|" & MyName & "|" & task & "|" & "TRUE|" & scanp & "|")
+                    SendMessage("taskrunning|" & MyName & "|" & task & "|" & "TRUE|" & runtype & "|")
                 Else
                     'not already running
-                    SendMessage("taskrunning|" & MyName & "|" & task & "|" & "FALSE|" & scanp & "|")
+                    SendMessage("taskrunning|" & MyName & "|" & task & "|" & "FALSE|" & runtype & "|")
                 End If
             Case "command"
                 ' new task!
@@ -406,15 +406,15 @@ Public Class Agent
                     'assign event handler for updates regarding task
                     AddHandler scanWorker.TaskUpdates, AddressOf HandleTaskUpdates
                     AddHandler scanWorker.TaskComplete, AddressOf HandleTaskComplete
-                    AddHandler scanWorker.updatelog, Sub(a0 As String) updatelog(a0)
+                    AddHandler scanWorker.updatelog, Sub(entry As String) updatelog(entry)
                     'start task now
                     scanWorker.StartTask(False)
                     SendMessage("task|" & MyName & "|" & tasknamePayload & "|ok|")
                 End If
             Case "stop"
-                Dim taskp As String = msgParts(1)
-                If TaskWorkers.ContainsKey(taskp) Then
-                    TaskWorkers(taskp).StopTask("Forced")
+                Dim taskname As String = msgParts(1)
+                If TaskWorkers.ContainsKey(taskname) Then
+                    TaskWorkers(taskname).StopTask("Forced")
                 End If
             Case "close"
                 Dim taskname As String = msgParts(1)
@@ -441,7 +441,7 @@ Public Class Agent
                             Reg_WriteValue("settings", "port", msgParts(2))
                             MyServer = New Server(MyAgentSudo, True)
                             MyServer.MyAgentName = MyName
-                            AddHandler MyServer.LogEntry, Sub(a0 As String) updatelog(a0)
+                            AddHandler MyServer.LogEntry, Sub(entry As String) updatelog(entry)
                         ElseIf MyName <> "localhost" Then
                             'shutdown and restart servers listener
                             Dim remote_port As String = Reg_ReadValue("settings", "port")
