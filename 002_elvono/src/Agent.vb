@@ -341,14 +341,14 @@ Public Class Agent
                     Exit Select
                 Else
                     ' need to start a task
-                    Dim rights As Boolean = True
+                    Dim remoteStore As Boolean = True
                     Dim scanWorker As New TaskWorker
                     scanWorker.agentname = MyName
                     scanWorker.taskname = tasknamePayload
                     scanWorker.localpath = msgParts(2)
                     If msgParts(3) = "1" Then
                         'already one instance within window
-                        rights = False
+                        remoteStore = False
                     End If
                     scanWorker.serverpath = msgParts(6)
                     If msgParts(7) = 0 Then
@@ -385,7 +385,7 @@ Public Class Agent
                     End If
                     'add to taskworker dictionary
                     TaskWorkers.Add(tasknamePayload, scanWorker)
-                    If rights Then
+                    If remoteStore Then
                         'get source data
                         Dim serverArg As String = msgParts(4)
                         Dim portArg As String = msgParts(5)
