@@ -115,9 +115,9 @@ Public Class Server
          'get the upgrade files from the update folder
          CacheUpgrade()
 
-         Dim MyBroadcaster As TheCodeKing.Net.Messaging.IXDListener = TheCodeKing.Net.Messaging.XDListener.CreateListener(TheCodeKing.Net.Messaging.XDTransportMode.WindowsMessaging)
-         MyBroadcaster.RegisterChannel("jalvovelserver")
-         AddHandler MyBroadcaster.MessageReceived, AddressOf FrontendToServerMessage
+         Dim MyListener As TheCodeKing.Net.Messaging.IXDListener = TheCodeKing.Net.Messaging.XDListener.CreateListener(TheCodeKing.Net.Messaging.XDTransportMode.WindowsMessaging)
+         MyListener.RegisterChannel("jalvovelserver")
+         AddHandler MyListener.MessageReceived, AddressOf FrontendToServerMessage
 
          If RegistryBits.Reg_CheckSubkey("agents") Then
             debuglog.Send("main", "1")
@@ -2061,10 +2061,10 @@ Public Class Server
 
                   Dim alert As Boolean = False
                   For Each drive As String In RegistryBits.Reg_GetSubkey("agents\" & agentname & "\drives").GetValueNames
-                     Dim driveletter As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\drives", drive)
+                     Dim drivespace As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\drives", drive)
 
-                     Dim freespace As String = driveletter.Remove(driveletter.IndexOf("|"))
-                     Dim freepercent As String = driveletter.Substring(driveletter.IndexOf("|") + 1)
+                     Dim freespace As String = drivespace.Remove(drivespace.IndexOf("|"))
+                     Dim freepercent As String = drivespace.Substring(drivespace.IndexOf("|") + 1)
 
                      drivestring2 = drivestring2 & " - " & drive & " " & freespace & " (" & freepercent & "%)"
 
