@@ -1826,14 +1826,14 @@ Public Class TaskWorker
             For Each dev In gDictionary.Keys
                 Dim SnapID As Guid = gDictionary(dev)
 
-                Dim GUID As String = GetSnapshotDevice(SnapID)
-                If GUID Is Nothing Then
+                Dim device As String = GetSnapshotDevice(SnapID)
+                If device Is Nothing Then
                     RaiseEvent updatelog(taskname & "on " & agentname & ": shadow creation failed")
                     StopTask("Shadow Failure")
                     Exit Sub
                 End If
-                debuglog.Send("main", "Device for snapshot of " & dev & " found: " & GUID)
-                devices.Item(dev) = GUID
+                debuglog.Send("main", "Device for snapshot of " & dev & " found: " & device)
+                devices.Item(dev) = device
             Next
 
             InitialiseLocalList()
