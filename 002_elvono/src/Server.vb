@@ -914,9 +914,9 @@ Public Class Server
          'tell the agent another file is coming
          MyStream.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -969,7 +969,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "upgrade error, will retry " & ex.Message)
@@ -996,9 +996,9 @@ Public Class Server
          'tell the agent another file is coming
          MyStream.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -1051,7 +1051,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "upgrade error, will retry " & ex.Message)
@@ -1080,9 +1080,9 @@ Public Class Server
          'tell the agent another file is coming
          MyWrapper.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -1132,7 +1132,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "upgrade error, will retry " & ex.Message)
@@ -1158,9 +1158,9 @@ Public Class Server
          'tell the agent another file is coming
          MyStream.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -1220,7 +1220,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "Unable to open file " & filePath & ", will retry " & ex.Message)
@@ -1585,7 +1585,7 @@ Public Class Server
 
                   If task_guid = "FALSE" Then
                      'no guid yet so the task has not been started
-                     CheckStoreOKx(taskagent, taskname, runtype)
+                     CheckStoreOK(taskagent, taskname, runtype)
                   End If
 
                Case "ping"
@@ -2337,7 +2337,7 @@ Public Class Server
       ServerMessagetoAgent("taskrunning|" & taskname & "|" & type & "|", agentname)
 
    End Sub
-   Private Sub CheckStoreOKx(ByVal agentname As String, ByRef taskname As String, ByVal type As String)
+   Private Sub CheckStoreOK(ByVal agentname As String, ByRef taskname As String, ByVal type As String)
       debuglog.Send("main", "Checking store ready to start task")
 
       Dim task_store As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\tasks\" & taskname, "store")

@@ -1152,13 +1152,13 @@ Public Class TaskWorker
     Private HashWorker As New BackgroundWorker
     Private WithEvents FilecacheQueueCheck As New Timers.Timer(1000)
     Private Sub hashWorker_DoWork(ByVal sender As System.ComponentModel.BackgroundWorker, ByVal e As System.ComponentModel.DoWorkEventArgs)
-        Dim Settings As FileCache = CType(e.Argument, FileCache)
-        If Settings.bigfile Then
-            HashFileV1(Settings)
+        Dim MyFileCache As FileCache = CType(e.Argument, FileCache)
+        If MyFileCache.bigfile Then
+            HashFileV1(MyFileCache)
         Else
-            HashMemory(Settings)
+            HashMemory(MyFileCache)
         End If
-        e.Result = Settings
+        e.Result = MyFileCache
 
     End Sub
 
