@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 Imports System.Net.Mail
-Imports AlphaFS
+Imports Alphaleonis.Win32
 Imports System.ComponentModel
 Imports System.Threading
 Imports Microsoft.Win32
@@ -115,9 +115,9 @@ Public Class Server
          'get the upgrade files from the update folder
          CacheUpgrade()
 
-         Dim MyBroadcaster As TheCodeKing.Net.Messaging.IXDListener = TheCodeKing.Net.Messaging.XDListener.CreateListener(TheCodeKing.Net.Messaging.XDTransportMode.WindowsMessaging)
-         MyBroadcaster.RegisterChannel("jalvovelserver")
-         AddHandler MyBroadcaster.MessageReceived, AddressOf FrontendToServerMessage
+         Dim MyListener As TheCodeKing.Net.Messaging.IXDListener = TheCodeKing.Net.Messaging.XDListener.CreateListener(TheCodeKing.Net.Messaging.XDTransportMode.WindowsMessaging)
+         MyListener.RegisterChannel("jalvovelserver")
+         AddHandler MyListener.MessageReceived, AddressOf FrontendToServerMessage
 
          If RegistryBits.Reg_CheckSubkey("agents") Then
             debuglog.Send("main", "1")
@@ -914,9 +914,9 @@ Public Class Server
          'tell the agent another file is coming
          MyStream.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -969,7 +969,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "upgrade error, will retry " & ex.Message)
@@ -996,9 +996,9 @@ Public Class Server
          'tell the agent another file is coming
          MyStream.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -1051,7 +1051,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "upgrade error, will retry " & ex.Message)
@@ -1080,9 +1080,9 @@ Public Class Server
          'tell the agent another file is coming
          MyWrapper.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -1132,7 +1132,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "upgrade error, will retry " & ex.Message)
@@ -1158,9 +1158,9 @@ Public Class Server
          'tell the agent another file is coming
          MyStream.WriteByte(1)
 
-         Dim senderror As Boolean = False
+         Dim sent As Boolean = False
          For count As Integer = 0 To 9
-            If senderror = True Then
+            If sent = True Then
                Exit For
             End If
             Try
@@ -1220,7 +1220,7 @@ Public Class Server
                   End If
                End While
 
-               senderror = True
+               sent = True
 
             Catch ex As Exception
                debuglog.Send("main", "Unable to open file " & filePath & ", will retry " & ex.Message)
@@ -1585,7 +1585,7 @@ Public Class Server
 
                   If task_guid = "FALSE" Then
                      'no guid yet so the task has not been started
-                     CheckStoreOKx(taskagent, taskname, runtype)
+                     CheckStoreOK(taskagent, taskname, runtype)
                   End If
 
                Case "ping"
@@ -2061,10 +2061,10 @@ Public Class Server
 
                   Dim alert As Boolean = False
                   For Each drive As String In RegistryBits.Reg_GetSubkey("agents\" & agentname & "\drives").GetValueNames
-                     Dim driveletter As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\drives", drive)
+                     Dim drivespace As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\drives", drive)
 
-                     Dim freespace As String = driveletter.Remove(driveletter.IndexOf("|"))
-                     Dim freepercent As String = driveletter.Substring(driveletter.IndexOf("|") + 1)
+                     Dim freespace As String = drivespace.Remove(drivespace.IndexOf("|"))
+                     Dim freepercent As String = drivespace.Substring(drivespace.IndexOf("|") + 1)
 
                      drivestring2 = drivestring2 & " - " & drive & " " & freespace & " (" & freepercent & "%)"
 
@@ -2337,7 +2337,7 @@ Public Class Server
       ServerMessagetoAgent("taskrunning|" & taskname & "|" & type & "|", agentname)
 
    End Sub
-   Private Sub CheckStoreOKx(ByVal agentname As String, ByRef taskname As String, ByVal type As String)
+   Private Sub CheckStoreOK(ByVal agentname As String, ByRef taskname As String, ByVal type As String)
       debuglog.Send("main", "Checking store ready to start task")
 
       Dim task_store As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\tasks\" & taskname, "store")

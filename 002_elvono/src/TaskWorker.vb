@@ -700,24 +700,24 @@ Public Class TaskWorker
                     Dim filesize As Long = 0
                     Dim thisFileDate As Long = 0
 
-                    If ycommon.FileExists(myDetails.MyFilename, filesize, thisFileDate) Then
+                    If ycommon.FileExists(myDetails.MyFilename, thisFileDate, filesize) Then
                         debuglog.Send("remotelist", "exists")
-                        If thisFileDate = -1 Then
+                        If filesize = -1 Then
                             debuglog.Send("remotelist", "serious error occoured accessing file " & myDetails.MyFilename)
                             Throw New Exception("file access issue ending task")
                         End If
 
                         Dim exists As Boolean = False
                         If skip = True Then
-                            If filesize = fileDate Then
+                            If thisFileDate = fileDate Then
                                 exists = True
                             End If
                         End If
                         If exists = True Then
                             debuglog.Send("remotelist", "skip as date and time match: " & myDetails.MyFilename)
-                            RemoteListWorker.ReportProgress(2, thisFileDate)
+                            RemoteListWorker.ReportProgress(2, filesize)
                         Else
-                            MyFileCache = QueueFile(myDetails.MyFilename, filename, incomingInt, MyFileCache, thisFileDate, filesize)
+                            MyFileCache = QueueFile(myDetails.MyFilename, filename, incomingInt, MyFileCache, filesize, thisFileDate)
                         End If
                     Else
 
@@ -944,8 +944,8 @@ Public Class TaskWorker
 
             'if not add it to the remote list.
         ElseIf e.ProgressPercentage = 2 Then
-            Dim FileDate As Long = CLng(e.UserState)
-            bytesChecked += FileDate
+            Dim filesize As Long = CLng(e.UserState)
+            bytesChecked += filesize
             filesDone += 1
         ElseIf e.ProgressPercentage = 3 Then
             StopTask("File access problem")
@@ -1152,13 +1152,13 @@ Public Class TaskWorker
     Private HashWorker As New BackgroundWorker
     Private WithEvents FilecacheQueueCheck As New Timers.Timer(1000)
     Private Sub hashWorker_DoWork(ByVal sender As System.ComponentModel.BackgroundWorker, ByVal e As System.ComponentModel.DoWorkEventArgs)
-        Dim Settings As FileCache = CType(e.Argument, FileCache)
-        If Settings.bigfile Then
-            HashFileV1(Settings)
+        Dim MyFileCache As FileCache = CType(e.Argument, FileCache)
+        If MyFileCache.bigfile Then
+            HashFileV1(MyFileCache)
         Else
-            HashMemory(Settings)
+            HashMemory(MyFileCache)
         End If
-        e.Result = Settings
+        e.Result = MyFileCache
 
     End Sub
 
@@ -1318,7 +1318,7 @@ Public Class TaskWorker
         Dim MainChunkSize As Integer = 0
         Dim ChunkDepth As Integer = 0
 
-        ycommon.AdjustChunkValues(CLng(MyFileCache.bigfileStream.Length), StartChunksize, SubChunkLimit, SubChunkFactor, MainChunkSize, ChunkDepth)
+        ycommon.AdjustChunkValues(MyFileCache.bigfileStream.Length, StartChunksize, SubChunkLimit, SubChunkFactor, MainChunkSize, ChunkDepth)
         debuglog.Send("chunk", "Checking file with chunksize: " & MainChunkSize & "  depth: " & ChunkDepth)
 
         Dim checkedEnd As Boolean = (targetsize = 0)
@@ -1826,14 +1826,14 @@ Public Class TaskWorker
             For Each dev In gDictionary.Keys
                 Dim SnapID As Guid = gDictionary(dev)
 
-                Dim GUID As String = GetSnapshotDevice(SnapID)
-                If GUID Is Nothing Then
+                Dim device As String = GetSnapshotDevice(SnapID)
+                If device Is Nothing Then
                     RaiseEvent updatelog(taskname & "on " & agentname & ": shadow creation failed")
                     StopTask("Shadow Failure")
                     Exit Sub
                 End If
-                debuglog.Send("main", "Device for snapshot of " & dev & " found: " & GUID)
-                devices.Item(dev) = GUID
+                debuglog.Send("main", "Device for snapshot of " & dev & " found: " & device)
+                devices.Item(dev) = device
             Next
 
             InitialiseLocalList()

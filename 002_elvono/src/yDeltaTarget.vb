@@ -8,7 +8,7 @@ Public Class yDeltaTarget
     Implements IDisposable
 
     'declarations
-    Private id As Boolean = False                                                   'is disposing
+    Private disposed As Boolean = False                                             'is disposing
 
     'reference to main app folder
     Private app_path As String = AppDomain.CurrentDomain.BaseDirectory()
@@ -274,8 +274,8 @@ Public Class yDeltaTarget
 
     Sub Dispose() Implements IDisposable.Dispose
         'clean up code goes here.
-        If id Then Return 'here for re-entry protection
-        id = True
+        If disposed Then Return 'here for re-entry protection
+        disposed = True
 
         GC.SuppressFinalize(Me) 'disposal finished
         debuglog.Send(MyAgentName & MyTaskname & " main", "Object " & GetHashCode() & " disposed.")
@@ -1870,17 +1870,17 @@ Public Class yDeltaTarget
 
     Private Function RecievedCompressedChunk(size As Integer, MyStream As NetworkWrapper, debugPrefix As String, ByRef TransferBuffer As Byte(), ByRef ZipBuffer As Byte()) As Boolean
         Dim CompressedLength As Integer = 0
-        Dim ChunkStream As Global.System.IO.MemoryStream = New MemoryStream(TransferBuffer, True)
+        Dim ChunkStream As MemoryStream = New MemoryStream(TransferBuffer, True)
 
         Try
             While Not MyStream.dead And Not closing
-                Dim eightbytebuffer(3) As Byte
+                Dim fourbytebuffer(3) As Byte
 
-                If MyStream.Read(eightbytebuffer, 0, 4, True) < 0 Then
+                If MyStream.Read(fourbytebuffer, 0, 4, True) < 0 Then
                     Throw New Exception("Network read length mismatch")
                 End If
 
-                CompressedLength = BitConverter.ToInt32(eightbytebuffer, 0)
+                CompressedLength = BitConverter.ToInt32(fourbytebuffer, 0)
 
                 If CompressedLength = -1 Then 'recieve every last detail
                     debuglog.Send(debugPrefix, "Expecting uncompressed file size: " & size)
