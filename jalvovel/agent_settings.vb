@@ -201,9 +201,9 @@ Public Class Agent_settings
                 Dim used_string As String = Nothing
                 For Each drive As String In drive_list
                     Dim drivestring As String = RegistryBits.Reg_ReadValue("agents\" & jobname & "\drives", drive)
-                    Dim letter As String = drivestring.Remove(drivestring.IndexOf("|"))
+                    Dim freespace As String = drivestring.Remove(drivestring.IndexOf("|"))
                     Dim percent_free As String = drivestring.Substring(drivestring.IndexOf("|") + 1)
-                    used_string = used_string & " - " & drive & " " & letter & " (" & percent_free & "%)"
+                    used_string = used_string & " - " & drive & " " & freespace & " (" & percent_free & "%)"
                 Next
                 newitem.SubItems.Add(used_string.Substring(3))
             Else

@@ -269,21 +269,21 @@ Public Class frontend
                     Dim drivestrings As String = Nothing
                     For Each drive As String In RegistryBits.Reg_GetSubkey("agents\" & agent & "\drives").GetValueNames()
                         Dim driveinfo As String = RegistryBits.Reg_ReadValue("agents\" & agent & "\drives", drive)
-                        ' Drive values have the form "letter|freepercent". For example, "C:|42"
-                        ' gives letter "C:" and free space 42. A value without "|", or a
-                        ' non-integer percentage, throws out of DrawAll.
-                        Dim letter As String = driveinfo.Remove(driveinfo.IndexOf("|"))
-                        Dim freespace As String = driveinfo.Substring(driveinfo.IndexOf("|") + 1)
+                        ' Drive values have the form "freespace|freepercent". For example,
+                        ' "1.50GB|42" gives free space "1.50GB" and 42 percent free. A value without
+                        ' "|", or a non-integer percentage, throws out of DrawAll.
+                        Dim freespace As String = driveinfo.Remove(driveinfo.IndexOf("|"))
+                        Dim freepercent As String = driveinfo.Substring(driveinfo.IndexOf("|") + 1)
                         Dim limit As String = RegistryBits.Reg_ReadValue("settings", "space_threshold")
                         ' When no threshold is stored, 10 is used here. LastRunUpdate_Tick applies
                         ' its own default of 5 and recolours the rows on its next run.
                         If limit = "FALSE" Then limit = "10"
-                        If Integer.Parse(freespace) < Integer.Parse(limit) Then i.BackColor = Color.LightPink
+                        If Integer.Parse(freepercent) < Integer.Parse(limit) Then i.BackColor = Color.LightPink
 
-                        drivestrings &= " - " & drive & " " & letter & " (" & freespace & "%)"
+                        drivestrings &= " - " & drive & " " & freespace & " (" & freepercent & "%)"
                     Next
-                    ' Each drive adds " - name letter (n%)". Substring(3) drops the leading
-                    ' separator, giving for example "disk1 C: (42%) - disk2 D: (80%)". At least
+                    ' Each drive adds " - name freespace (n%)". Substring(3) drops the leading
+                    ' separator, giving for example "C:\ 1.50GB (42%) - D:\ 20.00GB (80%)". At least
                     ' one drive value must exist under the subkey.
                     i.SubItems.Add(drivestrings.Substring(3))
                 Else
@@ -1374,11 +1374,11 @@ Public Class frontend
                 Dim drivelow As Boolean = False
                 For Each drive As String In RegistryBits.Reg_GetSubkey("agents\" & agentname & "\drives").GetValueNames()
                     Dim driveinfo As String = RegistryBits.Reg_ReadValue("agents\" & agentname & "\drives", drive)
-                    Dim letter As String = driveinfo.Remove(driveinfo.IndexOf("|"))
-                    Dim freespace As String = driveinfo.Substring(driveinfo.IndexOf("|") + 1)
+                    Dim freespace As String = driveinfo.Remove(driveinfo.IndexOf("|"))
+                    Dim freepercent As String = driveinfo.Substring(driveinfo.IndexOf("|") + 1)
 
-                    drivestrings &= " - " & drive & " " & letter & " (" & freespace & "%)"
-                    If Integer.Parse(freespace) < Integer.Parse(threshold) Then drivelow = True
+                    drivestrings &= " - " & drive & " " & freespace & " (" & freepercent & "%)"
+                    If Integer.Parse(freepercent) < Integer.Parse(threshold) Then drivelow = True
                 Next
                 If drivelow = True And threshold <> "0" Then
                     agent.BackColor = Color.LightPink
